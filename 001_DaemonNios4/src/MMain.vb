@@ -533,7 +533,7 @@ Module MMain
         Return True
     End Function
 
-    Public Function SalvaDatiRiga(NomeTabella As String, ByRef Riga As System.Data.DataRow, Username As String, ByVal CN As System.Data.OleDb.OleDbConnection) As Boolean
+    Public Function SalvaDatiRiga(NomeTabella As String, ByRef Riga As System.Data.DataRow, Username As String, ByVal CN As OleDb.OleDbConnection) As Boolean
         ResetErrore()
 
         Try

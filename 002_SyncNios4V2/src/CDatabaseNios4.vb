@@ -20,7 +20,7 @@ Public Class CDatabaseNios4
         SQLServer = 2
     End Enum
     Public DBType As DatabaseType = DatabaseType.NothingType
-    Private _CN As System.Data.OleDb.OleDbConnection = Nothing
+    Private _CN As OleDbConnection = Nothing
 
     Public SaveFileDirectory As String = ""
     Public SaveFileInDB As Boolean = True
@@ -616,7 +616,7 @@ Public Class CDatabaseNios4
                         Tablename = Stringa1
                         Exit For
                     End If
-                    If Stringa1 = "delete" Then
+                    If LCase(Stringa1) = "from" Then
                         CheckApice = True
                     End If
                 Next

@@ -1,0 +1,284 @@
+' Stand-in for DevExpress.XtraEditors (XtraForm, MemoEdit, SimpleButton and the repository editors
+' that the grid columns use), built on System.Windows.Forms.
+Namespace DevExpress.XtraEditors
+
+    Public Enum ImageLocation
+        [Default]
+        TopCenter
+        TopLeft
+        TopRight
+        MiddleCenter
+        MiddleLeft
+        MiddleRight
+        BottomCenter
+        BottomLeft
+        BottomRight
+    End Enum
+
+    ''' <summary>A Form; skin settings are kept but not drawn.</summary>
+    Public Class XtraForm
+        Inherits Form
+        Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel
+    End Class
+
+    ''' <summary>A multi-line scrollable text box whose Properties set read-only, colours and font.</summary>
+    Public Class MemoEdit
+        Inherits TextBox
+
+        Public ReadOnly Property Properties As Repository.RepositoryItemMemoEdit
+
+        Public Sub New()
+            Multiline = True
+            ScrollBars = ScrollBars.Vertical
+            WordWrap = True
+            Properties = New Repository.RepositoryItemMemoEdit()
+            AddHandler Properties.Changed, AddressOf ApplyProperties
+        End Sub
+
+        Private Sub ApplyProperties(sender As Object, e As EventArgs)
+            MyBase.ReadOnly = Properties.ReadOnly
+            Properties.Appearance.ApplyTo(Me)
+            Select Case Properties.BorderStyle
+                Case DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
+                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.None
+                Case DevExpress.XtraEditors.Controls.BorderStyles.Flat, DevExpress.XtraEditors.Controls.BorderStyles.Simple
+                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
+                Case Else
+                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
+            End Select
+        End Sub
+    End Class
+
+    ''' <summary>A Button with the DevExpress appearance and image placement properties.</summary>
+    Public Class SimpleButton
+        Inherits Button
+
+        Public ReadOnly Property Appearance As New DevExpress.Utils.AppearanceObject
+        Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel
+        Private mImageLocation As ImageLocation = ImageLocation.Default
+
+        Public Sub New()
+            AddHandler Appearance.Changed, Sub() Appearance.ApplyTo(Me)
+        End Sub
+
+        Public Property AllowFocus As Boolean
+            Get
+                Return GetStyle(ControlStyles.Selectable)
+            End Get
+            Set(value As Boolean)
+                SetStyle(ControlStyles.Selectable, value)
+            End Set
+        End Property
+
+        Public Property ImageLocation As ImageLocation
+            Get
+                Return mImageLocation
+            End Get
+            Set(value As ImageLocation)
+                mImageLocation = value
+                Select Case value
+                    Case ImageLocation.TopCenter : ImageAlign = ContentAlignment.TopCenter
+                    Case ImageLocation.TopLeft : ImageAlign = ContentAlignment.TopLeft
+                    Case ImageLocation.TopRight : ImageAlign = ContentAlignment.TopRight
+                    Case ImageLocation.MiddleLeft, ImageLocation.Default : ImageAlign = ContentAlignment.MiddleLeft
+                    Case ImageLocation.MiddleRight : ImageAlign = ContentAlignment.MiddleRight
+                    Case ImageLocation.BottomCenter : ImageAlign = ContentAlignment.BottomCenter
+                    Case ImageLocation.BottomLeft : ImageAlign = ContentAlignment.BottomLeft
+                    Case ImageLocation.BottomRight : ImageAlign = ContentAlignment.BottomRight
+                    Case Else : ImageAlign = ContentAlignment.MiddleCenter
+                End Select
+            End Set
+        End Property
+    End Class
+
+End Namespace
+
+Namespace DevExpress.XtraEditors.Controls
+
+    Public Enum ButtonPredefines
+        Glyph
+        Combo
+        Ellipsis
+        Delete
+        OK
+        Close
+        Right
+        Left
+        Up
+        Down
+        Plus
+        Minus
+        Undo
+        Redo
+        Search
+        Clear
+        SpinUp
+        SpinDown
+        DropDown
+    End Enum
+
+    Public Enum TextEditStyles
+        Standard
+        DisableTextEditor
+        HideTextEditor
+    End Enum
+
+    Public Enum BorderStyles
+        [Default]
+        NoBorder
+        Simple
+        Flat
+        HotFlat
+        UltraFlat
+        Style3D
+        Office2003
+    End Enum
+
+    Public Class EditorButton
+        Public Property Kind As ButtonPredefines = ButtonPredefines.Ellipsis
+        Public Sub New()
+        End Sub
+        Public Sub New(kind As ButtonPredefines)
+            Me.Kind = kind
+        End Sub
+    End Class
+
+    ''' <summary>An entry of an image combo box: the text shown, the value stored, the image index.</summary>
+    Public Class ImageComboBoxItem
+        Public Property Description As String = ""
+        Public Property Value As Object
+        Public Property ImageIndex As Integer = -1
+        Public Sub New()
+        End Sub
+        Public Sub New(description As String, value As Object, imageIndex As Integer)
+            Me.Description = description
+            Me.Value = value
+            Me.ImageIndex = imageIndex
+        End Sub
+        Public Overrides Function ToString() As String
+            Return Description
+        End Function
+    End Class
+
+End Namespace
+
+Namespace DevExpress.XtraEditors.Mask
+    Public Class MaskProperties
+        Public Property EditMask As String = ""
+    End Class
+End Namespace
+
+Namespace DevExpress.XtraEditors.Repository
+
+    ''' <summary>Settings of an editor; the grid builds its column editor from them.</summary>
+    Public Class RepositoryItem
+        Inherits Component
+        Implements ISupportInitialize
+
+        Private mReadOnly As Boolean
+        Private mBorderStyle As Controls.BorderStyles = Controls.BorderStyles.Default
+        Public Property AutoHeight As Boolean = True
+        Public Property Name As String = ""
+        Public ReadOnly Property Appearance As New DevExpress.Utils.AppearanceObject
+        Public Event Changed As EventHandler
+
+        Public Sub New()
+            AddHandler Appearance.Changed, Sub() OnChanged()
+        End Sub
+
+        Public Property [ReadOnly] As Boolean
+            Get
+                Return mReadOnly
+            End Get
+            Set(value As Boolean)
+                mReadOnly = value
+                OnChanged()
+            End Set
+        End Property
+
+        Public Property BorderStyle As Controls.BorderStyles
+            Get
+                Return mBorderStyle
+            End Get
+            Set(value As Controls.BorderStyles)
+                mBorderStyle = value
+                OnChanged()
+            End Set
+        End Property
+
+        Protected Sub OnChanged()
+            RaiseEvent Changed(Me, EventArgs.Empty)
+        End Sub
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            OnChanged()
+        End Sub
+    End Class
+
+    Public Class RepositoryItemTextEdit
+        Inherits RepositoryItem
+        Public ReadOnly Property Mask As New DevExpress.XtraEditors.Mask.MaskProperties
+        Public ReadOnly Property DisplayFormat As New DevExpress.Utils.FormatInfo
+        Public ReadOnly Property EditFormat As New DevExpress.Utils.FormatInfo
+    End Class
+
+    Public Class RepositoryItemMemoEdit
+        Inherits RepositoryItemTextEdit
+    End Class
+
+    Public Class RepositoryItemButtonEdit
+        Inherits RepositoryItemTextEdit
+        Public ReadOnly Property Buttons As New List(Of Controls.EditorButton)
+        Public Property TextEditStyle As Controls.TextEditStyles = Controls.TextEditStyles.Standard
+    End Class
+
+    ''' <summary>A drop-down list of Items.</summary>
+    Public Class RepositoryItemComboBox
+        Inherits RepositoryItemButtonEdit
+        Public ReadOnly Property Items As New List(Of Object)
+    End Class
+
+    ''' <summary>A drop-down of ImageComboBoxItem entries, drawn with the images of SmallImages.</summary>
+    Public Class RepositoryItemImageComboBox
+        Inherits RepositoryItemButtonEdit
+        Public ReadOnly Property Items As New List(Of Controls.ImageComboBoxItem)
+        Public Property SmallImages As Object
+        Public Property LargeImages As Object
+
+        ''' <summary>The image of the entry at index, from SmallImages (an ImageCollection or ImageList).</summary>
+        Friend Function GetImage(imageIndex As Integer) As Image
+            If imageIndex < 0 Then Return Nothing
+            If TypeOf SmallImages Is DevExpress.Utils.ImageCollection Then
+                Dim ic As DevExpress.Utils.ImageCollection = SmallImages
+                If imageIndex < ic.Images.Count Then Return ic.Images(imageIndex)
+            ElseIf TypeOf SmallImages Is ImageList Then
+                Dim il As ImageList = SmallImages
+                If imageIndex < il.Images.Count Then Return il.Images(imageIndex)
+            End If
+            Return Nothing
+        End Function
+    End Class
+
+    Public Class RepositoryItemTimeEdit
+        Inherits RepositoryItemButtonEdit
+    End Class
+
+    ''' <summary>Date and time editing.</summary>
+    Public Class RepositoryItemDateEdit
+        Inherits RepositoryItemButtonEdit
+        Public Property AllowNullInput As DevExpress.Utils.DefaultBoolean = DevExpress.Utils.DefaultBoolean.Default
+        Public Property CalendarTimeEditing As DevExpress.Utils.DefaultBoolean = DevExpress.Utils.DefaultBoolean.Default
+        Public ReadOnly Property CalendarTimeProperties As New RepositoryItemTimeEdit
+    End Class
+
+    ''' <summary>Numbers between MinValue and MaxValue; whole numbers unless IsFloatValue.</summary>
+    Public Class RepositoryItemSpinEdit
+        Inherits RepositoryItemButtonEdit
+        Public Property IsFloatValue As Boolean = True
+        Public Property MinValue As Decimal
+        Public Property MaxValue As Decimal
+    End Class
+
+End Namespace

@@ -41,7 +41,6 @@ class Handler(socketserver.StreamRequestHandler):
                 self.reply("220 Ready to start TLS")
                 ctx = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
                 ctx.set_ciphers("DEFAULT:@SECLEVEL=0")  # Mono's SmtpClient may offer only old signatures
-                ctx.minimum_version = ssl.TLSVersion.TLSv1
                 ctx.load_cert_chain(os.path.join(STATE, "server.crt"), os.path.join(STATE, "server.key"))
                 self.connection = ctx.wrap_socket(self.connection, server_side=True)
                 self.rfile = self.connection.makefile("rb")

@@ -23,14 +23,20 @@ Public Class ServersTests
 
     <Fact>
     Public Sub NewerPackageIsDownloadedAndTheUpdateButtonStartsIt()
-        ' Application.ProductVersion, which the check compares, is the test runner's in this
-        ' domain; in a new domain without an entry assembly Mono gives the calling assembly's
-        ' (DaemonNios4 1.0.0.0), as in the daemon.
-        Dim Dominio As AppDomain = AppDomain.CreateDomain("update", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        ' The runner's domain for this assembly has no entry assembly, so the Application.ProductVersion
+        ' that the check reads is its caller's, DaemonNios4 1.0.0.0; the stand-in offers 1.0.1.0.
+        Dim Cartella As String = StartDaemon()
         Try
-            Dominio.DoCallBack(AddressOf Aggiorna)
-            Dim Cartella As String = CStr(Dominio.GetData("cartella"))
-            Assert.Equal("True True", CStr(Dominio.GetData("esito")))
+            ControllaEScaricaAggiornamento()
+            Assert.True(PresenzaAggiornamentiEXE)
+            NewFMain()
+            OnUI(Sub()
+                     Dim Pulsante As ToolStripItem = Voce(FM, "Update")
+                     Assert.True(Pulsante.Available)
+                     RispostaMessaggi = DialogResult.Yes
+                     Pulsante.PerformClick()
+                 End Sub)
+            Assert.True(FM.IsDisposed)
             Dim Traccia As String = Path.Combine(Cartella, "tempupdate", "update_ran.txt")
             For I As Integer = 1 To 60
                 If File.Exists(Traccia) Then Exit For
@@ -38,22 +44,8 @@ Public Class ServersTests
             Next
             Assert.True(File.Exists(Traccia), "the update program did not run")
         Finally
-            AppDomain.Unload(Dominio)
+            PresenzaAggiornamentiEXE = False
         End Try
-    End Sub
-
-    Private Shared Sub Aggiorna()
-        AppDomain.CurrentDomain.SetData("cartella", StartDaemon())
-        ControllaEScaricaAggiornamento()
-        Dim Mostrato As Boolean = False
-        NewFMain()
-        OnUI(Sub()
-                 Dim Pulsante As ToolStripItem = Voce(FM, "Update")
-                 Mostrato = Pulsante.Available
-                 RispostaMessaggi = DialogResult.Yes
-                 Pulsante.PerformClick()
-             End Sub)
-        AppDomain.CurrentDomain.SetData("esito", Mostrato & " " & FM.IsDisposed)
     End Sub
 
     Private Shared Function Voce(C As Control, Testo As String) As ToolStripItem

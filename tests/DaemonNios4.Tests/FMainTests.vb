@@ -1,0 +1,129 @@
+' The main window driven as a user does: its toolbar items and the cells of its scripts grid, through
+' FMain's own handlers, on the tests' UI thread.
+Public Class FMainTests
+
+    ' The main window with the scripts table loaded after the given rows were written.
+    Private Sub ConRighe(ParamArray Righe As String())
+        StartDaemon()
+        NewFMain()
+        For Each R As String In Righe
+            Assert.True(ScriviSQL("INSERT INTO scripts(gguid,ind,name_script,body_script,status,startdate,typestep,step,nextdate) VALUES " & R))
+        Next
+        OnUI(Sub() FM.CaricaTabella())
+    End Sub
+
+    Private Function Griglia() As DataGridView
+        Return FM.GridControl1.Controls.OfType(Of DataGridView).First
+    End Function
+
+    Private Function Cella(Riga As Integer, Campo As String) As DataGridViewCell
+        Dim G As DataGridView = Griglia()
+        Return G.Rows(Riga).Cells(G.Columns.Cast(Of DataGridViewColumn).First(Function(C) C.DataPropertyName = Campo).Index)
+    End Function
+
+    ' The ToolStrip items that show the bars' items, by caption.
+    Private Function Voce(Radice As Control, Testo As String) As ToolStripItem
+        For Each C As Control In Radice.Controls
+            If TypeOf C Is ToolStrip Then
+                For Each V As ToolStripItem In CType(C, ToolStrip).Items
+                    If V.Text = Testo Then Return V
+                Next
+            End If
+            Dim Trovata As ToolStripItem = Voce(C, Testo)
+            If Trovata IsNot Nothing Then Return Trovata
+        Next
+        Return Nothing
+    End Function
+
+    Private Function Riga(GGUID As String) As DataRow
+        Return LeggiSQL("SELECT * FROM scripts WHERE gguid='" & GGUID & "'").Rows(0)
+    End Function
+
+    <Fact>
+    Public Sub StepTypedInTheGridRecomputesAndSavesNextDate()
+        Dim Inizio As Date = Now.AddMinutes(-100)
+        Inizio = Inizio.AddTicks(-(Inizio.Ticks Mod TimeSpan.TicksPerSecond))
+        Dim D As String = Format(Inizio, "yyyy-MM-dd HH:mm:ss")
+        ConRighe("('g1',1,'uno','x=1','Pause','" & D & "','Minutes',5,'" & D & "')")
+        OnUI(Sub()
+                 Dim G As DataGridView = Griglia()
+                 G.CurrentCell = Cella(0, "step")
+                 G.BeginEdit(True)
+                 G.EditingControl.Text = "30"
+                 G.EndEdit()
+             End Sub)
+        Dim R As DataRow = Riga("g1")
+        Assert.Equal(30, CInt(R("step")))
+        ' 100 minutes ago + 4 steps of 30 is the first time after now.
+        Assert.Equal(Inizio.AddMinutes(120), CDate(R("nextdate")))
+        Dim Mostrata As Object = Nothing
+        OnUI(Sub() Mostrata = Cella(0, "nextdate").Value)
+        Assert.Equal(Inizio.AddMinutes(120), CDate(Mostrata))
+    End Sub
+
+    <Fact>
+    Public Sub TypeStepChosenInTheDropDownIsSaved()
+        Dim D As String = Format(Now.AddHours(-5), "yyyy-MM-dd HH:mm:ss")
+        ConRighe("('g1',1,'uno','x=1','Pause','" & D & "','Minutes',2,'" & D & "')")
+        OnUI(Sub()
+                 Dim G As DataGridView = Griglia()
+                 G.CurrentCell = Cella(0, "typestep")
+                 G.BeginEdit(True)
+                 Dim Lista As ComboBox = G.EditingControl
+                 Lista.SelectedIndex = Lista.Items.IndexOf("Days")
+                 G.EndEdit()
+             End Sub)
+        Dim R As DataRow = Riga("g1")
+        Assert.Equal("Days", R("typestep"))
+        Assert.Equal(CDate(R("startdate")).AddDays(2), CDate(R("nextdate")))
+    End Sub
+
+    <Fact>
+    Public Sub TimerButtonPausesAndResumesTheScheduler()
+        ConRighe()
+        Dim Attivo As Boolean
+        Dim Stato As String = ""
+        OnUI(Sub()
+                 Voce(FM, "Timer").PerformClick()
+                 Attivo = FM.Timer1.Enabled
+                 Stato = FM.Controls.OfType(Of Control).SelectMany(Function(C) C.Controls.OfType(Of StatusStrip)).First.Items(0).Text
+             End Sub)
+        Assert.False(Attivo)
+        Assert.Equal("Pause", Stato)
+        OnUI(Sub()
+                 Voce(FM, "Timer").PerformClick()
+                 Attivo = FM.Timer1.Enabled
+                 Stato = FM.BarStaticItem1.Caption
+             End Sub)
+        Assert.True(Attivo)
+        Assert.True(IsDate(Stato), Stato)
+    End Sub
+
+    <Fact>
+    Public Sub RunRunsTheSelectedRow()
+        Dim D As String = Format(Now, "yyyy-MM-dd HH:mm:ss")
+        ConRighe("('g1',1,'uno','output.print(''primo'')','Pause','" & D & "','Minutes',5,'" & D & "')",
+                 "('g2',2,'due','output.print(''secondo'')','Pause','" & D & "','Minutes',5,'" & D & "')")
+        Dim Testo As String = ""
+        OnUI(Sub()
+                 Griglia().CurrentCell = Cella(1, "name_script")
+                 Voce(FM, "Run").PerformClick()
+                 Testo = FM.MemoEdit1.Text
+             End Sub)
+        Assert.Contains("Launch Script - due", Testo)
+        Assert.Contains("secondo", Testo)
+        Assert.DoesNotContain("primo", Testo)
+    End Sub
+
+    <Fact>
+    Public Sub RunWithNoScriptAsksToSelectOne()
+        ConRighe()
+        Dim Testo As String = Nothing
+        OnUI(Sub()
+                 Voce(FM, "Run").PerformClick()
+                 Testo = FM.MemoEdit1.Text
+             End Sub)
+        Assert.Equal("Select the script to run", UltimoMessaggio)
+        Assert.Equal("", Testo)
+    End Sub
+End Class

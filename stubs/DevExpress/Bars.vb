@@ -5,36 +5,22 @@ Namespace DevExpress.XtraBars
 
     Public Enum BarItemLinkAlignment
         [Default]
-        Left
         Right
     End Enum
 
     Public Enum BarItemVisibility
         Always
         Never
-        OnlyInCustomizing
-        OnlyInRuntime
     End Enum
 
     Public Enum BarDockStyle
-        None
-        Left
         Top
-        Right
         Bottom
-        Standalone
     End Enum
 
-    <Flags>
     Public Enum BarCanDockStyle
-        None = 0
-        Floating = 1
-        Left = 2
-        Top = 4
-        Right = 8
-        Bottom = 16
-        Standalone = 32
-        All = 63
+        All
+        Bottom
     End Enum
 
     Public Class ItemClickEventArgs
@@ -108,7 +94,7 @@ Namespace DevExpress.XtraBars
             tsi.Text = mCaption
             If Not TypeOf tsi Is ToolStripStatusLabel Then tsi.Image = mGlyph
             tsi.Alignment = If(mAlignment = BarItemLinkAlignment.Right, ToolStripItemAlignment.Right, ToolStripItemAlignment.Left)
-            tsi.Available = mVisibility <> BarItemVisibility.Never AndAlso mVisibility <> BarItemVisibility.OnlyInCustomizing
+            tsi.Available = mVisibility <> BarItemVisibility.Never
         End Sub
 
         Friend Sub UpdateLinks()
@@ -291,8 +277,6 @@ Namespace DevExpress.XtraBars
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel
         Public ReadOnly Property PropertiesBar As New BarManagerProperties
 
-        Public Sub New()
-        End Sub
         Public Sub New(container As IContainer)
             container.Add(Me)
         End Sub
@@ -364,12 +348,8 @@ Namespace DevExpress.XtraBars
 
         Public Event ItemClick As ItemClickEventHandler
 
-        Public Sub New()
-            Items = New BarManagerItems(Me)
-        End Sub
-
         Public Sub New(container As IContainer)
-            Me.New()
+            Items = New BarManagerItems(Me)
             container.Add(Me)
         End Sub
 
@@ -445,9 +425,6 @@ Namespace DevExpress.XtraBars
         Private ReadOnly mShown As New List(Of KeyValuePair(Of BarItem, ToolStripItem))
         Public Property Name As String = ""
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(container As IContainer)
             container.Add(Me)
         End Sub
@@ -462,10 +439,6 @@ Namespace DevExpress.XtraBars
                 If value IsNot Nothing Then value.PopupMenus.Add(Me)
             End Set
         End Property
-
-        Public Sub AddItem(item As BarItem)
-            Links.Add(item)
-        End Sub
 
         Public Sub AddItems(items As BarItem())
             Links.AddRange(items)

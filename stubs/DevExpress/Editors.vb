@@ -4,15 +4,8 @@ Namespace DevExpress.XtraEditors
 
     Public Enum ImageLocation
         [Default]
-        TopCenter
-        TopLeft
-        TopRight
         MiddleCenter
-        MiddleLeft
         MiddleRight
-        BottomCenter
-        BottomLeft
-        BottomRight
     End Enum
 
     ''' <summary>A Form; skin settings are kept but not drawn.</summary>
@@ -38,14 +31,8 @@ Namespace DevExpress.XtraEditors
         Private Sub ApplyProperties(sender As Object, e As EventArgs)
             MyBase.ReadOnly = Properties.ReadOnly
             Properties.Appearance.ApplyTo(Me)
-            Select Case Properties.BorderStyle
-                Case DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
-                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.None
-                Case DevExpress.XtraEditors.Controls.BorderStyles.Flat, DevExpress.XtraEditors.Controls.BorderStyles.Simple
-                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-                Case Else
-                    MyBase.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
-            End Select
+            MyBase.BorderStyle = If(Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Flat,
+                                    System.Windows.Forms.BorderStyle.FixedSingle, System.Windows.Forms.BorderStyle.Fixed3D)
         End Sub
     End Class
 
@@ -77,15 +64,9 @@ Namespace DevExpress.XtraEditors
             Set(value As ImageLocation)
                 mImageLocation = value
                 Select Case value
-                    Case ImageLocation.TopCenter : ImageAlign = ContentAlignment.TopCenter
-                    Case ImageLocation.TopLeft : ImageAlign = ContentAlignment.TopLeft
-                    Case ImageLocation.TopRight : ImageAlign = ContentAlignment.TopRight
-                    Case ImageLocation.MiddleLeft, ImageLocation.Default : ImageAlign = ContentAlignment.MiddleLeft
+                    Case ImageLocation.MiddleCenter : ImageAlign = ContentAlignment.MiddleCenter
                     Case ImageLocation.MiddleRight : ImageAlign = ContentAlignment.MiddleRight
-                    Case ImageLocation.BottomCenter : ImageAlign = ContentAlignment.BottomCenter
-                    Case ImageLocation.BottomLeft : ImageAlign = ContentAlignment.BottomLeft
-                    Case ImageLocation.BottomRight : ImageAlign = ContentAlignment.BottomRight
-                    Case Else : ImageAlign = ContentAlignment.MiddleCenter
+                    Case Else : ImageAlign = ContentAlignment.MiddleLeft
                 End Select
             End Set
         End Property
@@ -96,48 +77,21 @@ End Namespace
 Namespace DevExpress.XtraEditors.Controls
 
     Public Enum ButtonPredefines
-        Glyph
         Combo
-        Ellipsis
-        Delete
-        OK
-        Close
-        Right
-        Left
-        Up
-        Down
-        Plus
-        Minus
-        Undo
-        Redo
-        Search
-        Clear
-        SpinUp
-        SpinDown
-        DropDown
     End Enum
 
     Public Enum TextEditStyles
         Standard
         DisableTextEditor
-        HideTextEditor
     End Enum
 
     Public Enum BorderStyles
         [Default]
-        NoBorder
-        Simple
         Flat
-        HotFlat
-        UltraFlat
-        Style3D
-        Office2003
     End Enum
 
     Public Class EditorButton
-        Public Property Kind As ButtonPredefines = ButtonPredefines.Ellipsis
-        Public Sub New()
-        End Sub
+        Public Property Kind As ButtonPredefines
         Public Sub New(kind As ButtonPredefines)
             Me.Kind = kind
         End Sub
@@ -148,13 +102,6 @@ Namespace DevExpress.XtraEditors.Controls
         Public Property Description As String = ""
         Public Property Value As Object
         Public Property ImageIndex As Integer = -1
-        Public Sub New()
-        End Sub
-        Public Sub New(description As String, value As Object, imageIndex As Integer)
-            Me.Description = description
-            Me.Value = value
-            Me.ImageIndex = imageIndex
-        End Sub
         Public Overrides Function ToString() As String
             Return Description
         End Function
@@ -247,17 +194,11 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property SmallImages As Object
         Public Property LargeImages As Object
 
-        ''' <summary>The image of the entry at index, from SmallImages (an ImageCollection or ImageList).</summary>
+        ''' <summary>The image of the entry at index, from the ImageCollection set as SmallImages.</summary>
         Friend Function GetImage(imageIndex As Integer) As Image
-            If imageIndex < 0 Then Return Nothing
-            If TypeOf SmallImages Is DevExpress.Utils.ImageCollection Then
-                Dim ic As DevExpress.Utils.ImageCollection = SmallImages
-                If imageIndex < ic.Images.Count Then Return ic.Images(imageIndex)
-            ElseIf TypeOf SmallImages Is ImageList Then
-                Dim il As ImageList = SmallImages
-                If imageIndex < il.Images.Count Then Return il.Images(imageIndex)
-            End If
-            Return Nothing
+            Dim ic As DevExpress.Utils.ImageCollection = TryCast(SmallImages, DevExpress.Utils.ImageCollection)
+            If ic Is Nothing OrElse imageIndex < 0 OrElse imageIndex >= ic.Images.Count Then Return Nothing
+            Return ic.Images(imageIndex)
         End Function
     End Class
 

@@ -53,7 +53,6 @@ Namespace DevExpress.XtraGrid.Columns
     Public Class OptionsColumn
         Public Property AllowEdit As Boolean = True
         Public Property FixedWidth As Boolean
-        Public Property [ReadOnly] As Boolean
     End Class
 
     Public Class GridColumn
@@ -110,11 +109,6 @@ Namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         Public ReadOnly Property InRowCell As Boolean
             Get
                 Return Column IsNot Nothing AndAlso RowHandle >= 0
-            End Get
-        End Property
-        Public ReadOnly Property InRow As Boolean
-            Get
-                Return RowHandle >= 0
             End Get
         End Property
     End Class
@@ -224,7 +218,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
                 col.Name = gc.Name
                 col.DataPropertyName = gc.FieldName
                 col.HeaderText = gc.Caption
-                col.ReadOnly = Not gc.OptionsColumn.AllowEdit OrElse gc.OptionsColumn.ReadOnly
+                col.ReadOnly = Not gc.OptionsColumn.AllowEdit
                 col.SortMode = If(OptionsCustomization.AllowSort, DataGridViewColumnSortMode.Automatic, DataGridViewColumnSortMode.NotSortable)
                 If gc.OptionsColumn.FixedWidth Then
                     col.AutoSizeMode = DataGridViewAutoSizeColumnMode.None

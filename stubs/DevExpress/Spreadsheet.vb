@@ -21,11 +21,9 @@ Namespace DevExpress.Spreadsheet
 
     ''' <summary>A sheet: rows of cell texts; row 0 is the first row of the sheet.</summary>
     Public Class Worksheet
-        Public ReadOnly Property Name As String
         Private ReadOnly mRows As List(Of String())
 
-        Friend Sub New(name As String, rows As List(Of String()))
-            Me.Name = name
+        Friend Sub New(rows As List(Of String()))
             mRows = rows
         End Sub
 
@@ -75,7 +73,7 @@ Namespace DevExpress.XtraSpreadsheet
         Public Sub LoadDocument(fileName As String)
             Dim wb As New DevExpress.Spreadsheet.Workbook
             If IO.Path.GetExtension(fileName).ToLowerInvariant() = ".csv" Then
-                wb.Worksheets.Add(New DevExpress.Spreadsheet.Worksheet("Sheet1", ReadCsv(IO.File.ReadAllText(fileName))))
+                wb.Worksheets.Add(New DevExpress.Spreadsheet.Worksheet(ReadCsv(IO.File.ReadAllText(fileName))))
             Else
                 Using fs As IO.Stream = IO.File.Open(fileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                     Using rd As ExcelDataReader.IExcelDataReader = ExcelDataReader.ExcelReaderFactory.CreateReader(fs)
@@ -88,7 +86,7 @@ Namespace DevExpress.XtraSpreadsheet
                                 Next
                                 rows.Add(cells)
                             End While
-                            wb.Worksheets.Add(New DevExpress.Spreadsheet.Worksheet(rd.Name, rows))
+                            wb.Worksheets.Add(New DevExpress.Spreadsheet.Worksheet(rows))
                         Loop While rd.NextResult()
                     End Using
                 End Using

@@ -10,9 +10,7 @@ Namespace DevExpress.Utils
 
     Public Enum FormatType
         None
-        Numeric
         DateTime
-        Custom
     End Enum
 
     Public Class FormatInfo
@@ -78,9 +76,6 @@ Namespace DevExpress.Utils
         Public Sub New(e As MouseEventArgs)
             MyBase.New(e.Button, e.Clicks, e.X, e.Y, e.Delta)
         End Sub
-        Public Sub New(buttons As MouseButtons, clicks As Integer, x As Integer, y As Integer, delta As Integer)
-            MyBase.New(buttons, clicks, x, y, delta)
-        End Sub
     End Class
 
     ''' <summary>Images of an ImageCollection, by index, with a key name each.</summary>
@@ -122,9 +117,6 @@ Namespace DevExpress.Utils
 
         Public ReadOnly Property Images As New ImageCollectionImages
         Private mStream As ImageCollectionStreamer
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(container As IContainer)
             container.Add(Me)
@@ -195,11 +187,8 @@ End Namespace
 Namespace DevExpress.LookAndFeel
 
     Public Enum LookAndFeelStyle
-        Flat
-        UltraFlat
-        Style3D
-        Office2003
         Skin
+        UltraFlat
     End Enum
 
     ''' <summary>Skin settings are accepted and kept; no skin engine draws them.</summary>

@@ -1,18 +1,5 @@
 Public Class CLUACoreTests
 
-    ' Runs Body as the Run button does and returns the console text; P(...) prints its values on one line.
-    Private Function Esegui(Body As String) As String
-        Body = "local function P(...) local a, s = table.pack(...), {} for i = 1, a.n do s[i] = tostring(a[i]) end output.print(table.concat(s, ' ')) end " & Body
-        Dim F As FMain = NewFMain()
-        Dim Testo As String = ""
-        OnUI(Sub()
-                 F.MemoEdit1.Text = ""
-                 F.LanciaScript("prova", Body)
-                 Testo = F.MemoEdit1.Text
-             End Sub)
-        Return Testo
-    End Function
-
     ' An Access file with one table in the shape SalvaDatiRiga writes, and one row.
     Private Function NuovoAccess() As String
         Dim Percorso As String = Path.Combine(StartDaemon(), "clienti.mdb")

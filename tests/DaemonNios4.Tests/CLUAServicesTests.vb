@@ -1,19 +1,6 @@
 ' Needs the stand-ins started by stubs/servers.sh with the default seed (demo_db with its customers table).
 Public Class CLUAServicesTests
 
-    ' Runs Body as the Run button does and returns the console text; P(...) prints its values on one line.
-    Private Function Esegui(Body As String) As String
-        Body = "local function P(...) local a, s = table.pack(...), {} for i = 1, a.n do s[i] = tostring(a[i]) end output.print(table.concat(s, ' ')) end " & Body
-        Dim F As FMain = NewFMain()
-        Dim Testo As String = ""
-        OnUI(Sub()
-                 F.MemoEdit1.Text = ""
-                 F.LanciaScript("prova", Body)
-                 Testo = F.MemoEdit1.Text
-             End Sub)
-        Return Testo
-    End Function
-
     Private Const Apri As String = "local db = daemon.loadaccount('demo@example.com').opendatabasecloud('demo_db')" & vbLf
 
     <Fact>

@@ -90,4 +90,16 @@ Public Module TestHelper
              End Sub)
         Return FM
     End Function
+    ' Runs Body as the Run button does and returns the console text; P(...) prints its values on one line.
+    Public Function Esegui(Body As String) As String
+        Body = "local function P(...) local a, s = table.pack(...), {} for i = 1, a.n do s[i] = tostring(a[i]) end output.print(table.concat(s, ' ')) end " & Body
+        Dim F As FMain = NewFMain()
+        Dim Testo As String = ""
+        OnUI(Sub()
+                 F.MemoEdit1.Text = ""
+                 F.LanciaScript("prova", Body)
+                 Testo = F.MemoEdit1.Text
+             End Sub)
+        Return Testo
+    End Function
 End Module

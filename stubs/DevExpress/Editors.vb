@@ -22,6 +22,8 @@ Namespace DevExpress.XtraEditors
 
         Public Sub New()
             Multiline = True
+            AcceptsReturn = True
+            AcceptsTab = True
             ScrollBars = ScrollBars.Vertical
             WordWrap = True
             Properties = New Repository.RepositoryItemMemoEdit()

@@ -1,7 +1,3 @@
-Imports Newtonsoft.Json.Linq
-Imports System.Data.OleDb
-Imports System.IO
-
 Partial Public Class CSyncNios4
     ''' <summary>
     ''' One pass with the session token: uploads what lo_syncbox and lo_cleanbox hold (the schema and

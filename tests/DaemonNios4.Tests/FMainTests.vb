@@ -126,4 +126,56 @@ Public Class FMainTests
         Assert.Equal("Select the script to run", UltimoMessaggio)
         Assert.Equal("", Testo)
     End Sub
+
+    <Fact>
+    Public Sub TimerRunsAPlayScriptWhenItsNextDateComesAndReschedulesIt()
+        Dim Prossima As Date = Now.AddSeconds(2)
+        Prossima = Prossima.AddTicks(-(Prossima.Ticks Mod TimeSpan.TicksPerSecond))
+        Dim D As String = Format(Prossima, "yyyy-MM-dd HH:mm:ss")
+        ConRighe("('g1',1,'uno','output.print(''dal timer'')','Play','" & D & "','Minutes',5,'" & D & "')",
+                 "('g2',2,'due','output.print(''in pausa'')','Pause','" & D & "','Minutes',5,'" & D & "')")
+        Dim Testo As String = ""
+        For I As Integer = 1 To 20
+            Threading.Thread.Sleep(500)
+            OnUI(Sub() Testo = FM.MemoEdit1.Text)
+            If Testo.Contains("End Script") Then Exit For
+        Next
+        Assert.Contains("Launch Script - uno", Testo)
+        Assert.Contains("dal timer", Testo)
+        Assert.DoesNotContain("in pausa", Testo)
+        Assert.Equal(Prossima, CDate(Riga("g1")("startdate")))
+        Assert.Equal(Prossima.AddMinutes(5), CDate(Riga("g1")("nextdate")))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingHidesToTheTrayAndCloseExitsAfterAsking()
+        ConRighe()
+        Dim Visibile, Chiusa As Boolean
+        OnUI(Sub()
+                 FM.Close()
+                 Visibile = FM.Visible
+                 FM.WindowState = FormWindowState.Normal
+                 FM.Show()
+                 RispostaMessaggi = DialogResult.Yes
+                 FM.BarButtonItem2.PerformClick()
+                 Chiusa = FM.IsDisposed Or Not FM.Visible
+             End Sub)
+        Assert.False(Visibile)
+        Assert.Equal("Close program?", UltimoMessaggio)
+        Assert.True(Chiusa)
+        Assert.True(FM.ChiudiProgramma)
+    End Sub
+
+    <Fact>
+    Public Sub ConsoleIsClearedByX()
+        ConRighe()
+        Dim Testo As String = Nothing
+        OnUI(Sub()
+                 FM.ScriviStartScript("prova")
+                 ' The button takes no focus (AllowFocus False), so PerformClick would skip it: click it as the mouse does.
+                 GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(FM.SimpleButton4, {EventArgs.Empty})
+                 Testo = FM.MemoEdit1.Text
+             End Sub)
+        Assert.Equal("", Testo)
+    End Sub
 End Class

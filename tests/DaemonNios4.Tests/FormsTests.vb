@@ -13,8 +13,8 @@ Public Class FormsTests
         StartDaemon()
         NewFMain()
         OnUI(Sub()
-                 Dim F As New FScript
-                 F.Show()
+                 FM.BarButtonItem1.PerformClick()
+                 Dim F As FScript = Application.OpenForms.OfType(Of FScript).Last
                  F.TextBox1.Text = "nuovo"
                  F.MemoEdit1.Text = "print('ciao')"
                  F.SimpleButton1.PerformClick()
@@ -47,25 +47,23 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub EditedBodyIsSaved()
+    Public Sub EditScriptOpensTheSelectedScriptAndSavesItsBody()
         StartDaemon()
-        ScriviSQL("INSERT INTO scripts(gguid,ind,name_script,body_script) VALUES ('g1',1,'uno','vecchio')")
         NewFMain()
+        OnUI(Sub() FM.BarButtonItem7.PerformClick())
+        Assert.Equal("Select Script to open", UltimoMessaggio)
+        ScriviSQL("INSERT INTO scripts(gguid,ind,name_script,body_script) VALUES ('g1',1,'uno','vecchio')")
         Dim Mostrato As String = ""
         OnUI(Sub()
-                 ' As FMain's "Edit Script" opens it.
-                 Dim F As New FScript
-                 F.GGUID = "g1"
-                 F.Label1.Text = "uno"
-                 F.TestoScript = "vecchio"
-                 F.Show()
-                 F.Aggiorna()
-                 Mostrato = F.MemoEdit1.Text
+                 FM.CaricaTabella()
+                 FM.BarButtonItem7.PerformClick()
+                 Dim F As FScript = Application.OpenForms.OfType(Of FScript).Last
+                 Mostrato = F.Label1.Text & "|" & F.MemoEdit1.Text
                  F.MemoEdit1.Text = "print('nuovo')"
                  F.SimpleButton1.PerformClick()
                  F.Close()
              End Sub)
-        Assert.Equal("vecchio", Mostrato)
+        Assert.Equal("uno|vecchio", Mostrato)
         Assert.Equal("print('nuovo')", Griglia().Rows(0)("body_script"))
         Assert.Equal(1, LeggiSQL("SELECT * FROM scripts").Rows.Count)
     End Sub

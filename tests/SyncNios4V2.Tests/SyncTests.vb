@@ -107,4 +107,14 @@ Public Class SyncTests
         Assert.Equal("E403", S.ErrorN.ErrorCode)
         Assert.Equal(0.0, TID)
     End Sub
+
+    <Fact>
+    Public Sub LoginWithATokenGivesTheUserAndItsDatabases()
+        Dim S As New CSyncNios4
+        Dim Risposta As JObject = S.Login("tok-demo-0001")
+        Assert.Equal(Utente, Risposta("user")("email").ToString)
+        Assert.Contains(NomeDB, Risposta("db").Select(Function(D) D("name").ToString))
+        Assert.Null(S.Login("tok-unknown"))
+        Assert.NotEqual("", S.ErrorN.ErrorMessage)
+    End Sub
 End Class

@@ -21,20 +21,6 @@ Public Class FMainTests
         Return G.Rows(Riga).Cells(G.Columns.Cast(Of DataGridViewColumn).First(Function(C) C.DataPropertyName = Campo).Index)
     End Function
 
-    ' The ToolStrip items that show the bars' items, by caption.
-    Private Function Voce(Radice As Control, Testo As String) As ToolStripItem
-        For Each C As Control In Radice.Controls
-            If TypeOf C Is ToolStrip Then
-                For Each V As ToolStripItem In CType(C, ToolStrip).Items
-                    If V.Text = Testo Then Return V
-                Next
-            End If
-            Dim Trovata As ToolStripItem = Voce(C, Testo)
-            If Trovata IsNot Nothing Then Return Trovata
-        Next
-        Return Nothing
-    End Function
-
     Private Function Riga(GGUID As String) As DataRow
         Return LeggiSQL("SELECT * FROM scripts WHERE gguid='" & GGUID & "'").Rows(0)
     End Function

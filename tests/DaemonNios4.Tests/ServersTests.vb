@@ -47,17 +47,4 @@ Public Class ServersTests
             PresenzaAggiornamentiEXE = False
         End Try
     End Sub
-
-    Private Shared Function Voce(C As Control, Testo As String) As ToolStripItem
-        If TypeOf C Is ToolStrip Then
-            For Each V As ToolStripItem In CType(C, ToolStrip).Items
-                If V.Text = Testo Then Return V
-            Next
-        End If
-        For Each Figlio As Control In C.Controls
-            Dim V As ToolStripItem = Voce(Figlio, Testo)
-            If V IsNot Nothing Then Return V
-        Next
-        Return Nothing
-    End Function
 End Class

@@ -90,6 +90,7 @@ Public Module TestHelper
              End Sub)
         Return FM
     End Function
+
     ' Runs Body as the Run button does and returns the console text; P(...) prints its values on one line.
     Public Function Esegui(Body As String) As String
         Body = "local function P(...) local a, s = table.pack(...), {} for i = 1, a.n do s[i] = tostring(a[i]) end output.print(table.concat(s, ' ')) end " & Body
@@ -101,5 +102,19 @@ Public Module TestHelper
                  Testo = F.MemoEdit1.Text
              End Sub)
         Return Testo
+    End Function
+
+    ' The ToolStrip items that show the bars' items, by caption.
+    Public Function Voce(Radice As Control, Testo As String) As ToolStripItem
+        For Each C As Control In Radice.Controls
+            If TypeOf C Is ToolStrip Then
+                For Each V As ToolStripItem In CType(C, ToolStrip).Items
+                    If V.Text = Testo Then Return V
+                Next
+            End If
+            Dim Trovata As ToolStripItem = Voce(C, Testo)
+            If Trovata IsNot Nothing Then Return Trovata
+        Next
+        Return Nothing
     End Function
 End Module

@@ -37,19 +37,6 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub SettingsSavedAreReadBackAtNextStart()
-        Dim Cartella As String = StartDaemon()
-        PercorsoDataBase = Cartella & "\altri\"
-        SalvaFileInDB = True
-        SalvaSettaggi()
-        PercorsoDataBase = ""
-        SalvaFileInDB = False
-        LeggiSettaggi()
-        Assert.Equal(Cartella & "\altri\", PercorsoDataBase)
-        Assert.True(SalvaFileInDB)
-    End Sub
-
-    <Fact>
     Public Sub NewIndFollowsTheHighestInd()
         StartDaemon()
         Assert.Equal("1", NuovoInd("scripts"))

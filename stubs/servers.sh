@@ -46,11 +46,9 @@ certs() {
 
 package() {
   # The offered update: the stand-in installer zipped as DAEMONN4V2_<n>.zip, n as the daemon's
-  # SistemaNumeroVersione makes it from the version (1.0.1.0 -> 1000001000), plus any zips in
-  # stubs/servers/updates/.
+  # SistemaNumeroVersione makes it from the version (1.0.1.0 -> 1000001000).
   local proj=$HERE/UpdateInstaller exe=$HERE/UpdateInstaller/bin/Debug/net48/DAEMONN4V2_update.exe
   mkdir -p "$STUB_STATE/updates"
-  cp "$HERE"/servers/updates/*.zip "$STUB_STATE/updates/" 2>/dev/null || true
   if [ ! -f "$exe" ] || [ "$proj/Program.vb" -nt "$exe" ] || [ "$proj/UpdateInstaller.vbproj" -nt "$exe" ]; then
     dotnet build "$proj/UpdateInstaller.vbproj" -v q -nologo >/dev/null
   fi
@@ -63,8 +61,8 @@ package() {
 start() {
   stop
   certs
-  rm -rf "$STUB_STATE/cloud" "$STUB_STATE/mail" "$STUB_STATE/updates"
-  mkdir -p "$STUB_STATE/cloud" "$STUB_STATE/mail"
+  rm -rf "$STUB_STATE/mail" "$STUB_STATE/updates"
+  mkdir -p "$STUB_STATE/mail"
   package
   for p in server smtp_server; do
     setsid "$PY" "$HERE/servers/$p.py" > "$STUB_STATE/$p.log" 2>&1 < /dev/null &

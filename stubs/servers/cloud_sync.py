@@ -42,7 +42,7 @@ def stamp(dt):
 
 
 class SyncStore:
-    def __init__(self, seed, state_dir):
+    def __init__(self, seed):
         self.lock = threading.Lock()
         self.dbs = {}
         users = {u["id"]: u for u in seed["users"]}

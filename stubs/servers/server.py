@@ -11,12 +11,8 @@ HERE = os.path.dirname(os.path.abspath(__file__))
 STATE = os.environ.get("STUB_STATE", "/tmp/nios-stubs")
 SEED = json.load(open(os.environ.get("SEED", os.path.join(HERE, "seed.json")), encoding="utf-8"))
 sys.path.insert(0, HERE)
-try:
-    from cloud_sync import SyncStore
-    STORE = SyncStore(SEED, os.path.join(STATE, "cloud"))
-except ImportError as ex:
-    print("cloud_sync not loaded:", ex, file=sys.stderr)
-    STORE = None
+from cloud_sync import SyncStore
+STORE = SyncStore(SEED)
 
 
 def user_by(key, value):
@@ -71,8 +67,6 @@ class Handler(BaseHTTPRequestHandler):
         if url.path.startswith("/_master/") and action == "user_login":
             return self.answer(200, user_login(q))
         if url.path.startswith("/_sync/") and action in ("sync_all", "file_download"):
-            if STORE is None:
-                return self.answer(503, {"result": "KO", "code": "E503", "message": "sync store missing"})
             user = user_by("token", q.get("token", ""))
             if action == "sync_all":
                 return self.answer(200, STORE.sync_all(user, q, body))

@@ -6,9 +6,7 @@ Partial Public Class CLUA
         Public Function loadaccount(username As String) As LuaAccount
             errormessage = ""
             Try
-                Dim CMD As New OleDb.OleDbCommand("SELECT data FROM accounts WHERE username=?", MMain.CN)
-                CMD.Parameters.AddWithValue("?", username)
-                Dim DA As New OleDb.OleDbDataAdapter(CMD)
+                Dim DA As New OleDb.OleDbDataAdapter(ComandoParam("SELECT data FROM accounts WHERE username=?", username))
                 Dim TB As New DataTable
                 DA.Fill(TB)
                 If TB.Rows.Count = 0 Then

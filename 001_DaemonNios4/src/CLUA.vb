@@ -231,10 +231,10 @@ Partial Public Class CLUA
                 Dim Eliminate As New List(Of String)
                 Dim Tabella As String = ""
                 If cloud Then
-                    Dim M As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "^\s*DELETE\s+(\*\s+)?FROM\s+\[?(\w+)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    Dim M As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "^\s*DELETE\s+(\*\s+)?(FROM\s+\[?(\w+).*)", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
                     If M.Success Then
-                        Tabella = M.Groups(2).Value
-                        Dim TB As DataTable = LeggiSQL("SELECT gguid FROM " & sql.Substring(M.Groups(2).Index - If(M.Value.Contains("["), 1, 0)), CN)
+                        Tabella = M.Groups(3).Value
+                        Dim TB As DataTable = LeggiSQL("SELECT gguid " & M.Groups(2).Value, CN)
                         If Not IsNothing(TB) Then
                             For Each R As DataRow In TB.Rows
                                 Eliminate.Add(R("gguid").ToString)

@@ -62,7 +62,6 @@ start() {
   stop
   certs
   rm -rf "$STUB_STATE/mail" "$STUB_STATE/updates"
-  mkdir -p "$STUB_STATE/mail"
   package
   for p in server smtp_server; do
     setsid "$PY" "$HERE/servers/$p.py" > "$STUB_STATE/$p.log" 2>&1 < /dev/null &

@@ -57,8 +57,8 @@ Public Class CLUAServicesTests
     Public Sub EmailReachesTheServerWithItsAttachment()
         Dim Allegato As String = Path.Combine(StartDaemon(), "fattura.txt")
         File.WriteAllText(Allegato, "totale 42")
-        Dim Posta As String = Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/nios-stubs"), "mail")
-        Dim Prima As Integer = Directory.GetFiles(Posta, "*.eml").Length
+        Dim Posta As String = Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/nios-stubs"), "mail", "new")
+        Dim Prima As Integer = Directory.GetFiles(Posta).Length
         Dim Oggetto As String = "Report " & Guid.NewGuid.ToString
         Dim Testo As String = Esegui("local m = daemon.newemail()" & vbLf &
             "m.smtpserver = '127.0.0.1' m.portserver = 2525 m.sendfrom = 'daemon@example.com' m.sendto = 'boss@example.com'" & vbLf &
@@ -66,11 +66,11 @@ Public Class CLUAServicesTests
             "P(m.send(), m.messageerror == '')" & vbLf &
             "m.portserver = 1 P(m.send(), m.messageerror ~= '')")
         Assert.Contains("true true" & vbNewLine & "false true" & vbNewLine & "ERROR----", Testo)
-        Dim Messaggio As String = Directory.GetFiles(Posta, "*.eml").Select(Function(F) File.ReadAllText(F)).Single(Function(T) T.Contains(Oggetto))
+        Dim Messaggio As String = Directory.GetFiles(Posta).Select(Function(F) File.ReadAllText(F)).Single(Function(T) T.Contains(Oggetto))
         Assert.Contains("fattura.txt", Messaggio)
         Assert.Contains(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("totale 42")), Messaggio)
         Assert.Contains("cc@example.com", Messaggio)
-        Assert.True(Directory.GetFiles(Posta, "*.eml").Length > Prima)
+        Assert.True(Directory.GetFiles(Posta).Length > Prima)
     End Sub
 
     <Fact>

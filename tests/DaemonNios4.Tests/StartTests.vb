@@ -10,16 +10,22 @@ Public Class StartTests
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "DaemonNios4.mdb"), Path.Combine(Cartella, "data", "DaemonNios4.mdb"))
         Dim Avvio As New ProcessStartInfo("mono", Path.Combine(Cartella, "DaemonNios4.exe")) With {.UseShellExecute = False}
         Avvio.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' Main windows made earlier in this process by other tests have the same title: the new
+        ' program's window is the one more than before it started.
+        Dim Finestre As Func(Of Integer) = Function()
+                                                Dim Elenco As New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                                                Dim X As Process = Process.Start(Elenco)
+                                                Dim Testo As String = X.StandardOutput.ReadToEnd
+                                                X.WaitForExit()
+                                                Return Split(Testo, "Daemon Nios4 (1.0.0.0 beta)").Length
+                                            End Function
+        Dim Prima As Integer = Finestre()
         Dim Programma As Process = Process.Start(Avvio)
         Try
             Dim Finestra As Boolean = False
             For I As Integer = 1 To 60
                 Threading.Thread.Sleep(500)
-                Dim Elenco As New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-                Dim X As Process = Process.Start(Elenco)
-                Dim Testo As String = X.StandardOutput.ReadToEnd
-                X.WaitForExit()
-                If Testo.Contains("Daemon Nios4 (1.0.0.0 beta)") Then Finestra = True : Exit For
+                If Finestre() > Prima Then Finestra = True : Exit For
             Next
             Assert.True(Finestra, "the main window did not appear")
             Assert.False(Programma.HasExited)

@@ -75,9 +75,9 @@ Public Class FMain
     End Sub
     Private Sub FMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If Not ChiudiProgramma Then
-            ' Unless a real exit was requested, closing a Normal window only hides it to the tray.
-            ' In any other window state the close goes ahead.
-            If Me.WindowState = FormWindowState.Normal Then
+            ' Unless a real exit was requested, a user closing a Normal window only hides it to the
+            ' tray. In any other window state, or on logoff or shutdown, the close goes ahead.
+            If Me.WindowState = FormWindowState.Normal And e.CloseReason = CloseReason.UserClosing Then
                 e.Cancel = True
                 Me.Hide()
                 Me.WindowState = FormWindowState.Minimized
@@ -200,9 +200,10 @@ Public Class FMain
             Dim dt As Date = Riga("startdate")
             Dim sp As Integer = Riga("step")
             Dim tp As String = Riga("typestep")
-            ' A zero step leaves nextdate unchanged. Conversion errors, such as a null startdate,
-            ' are swallowed and the row stays as it was.
-            If sp = 0 Then Exit Sub
+            ' A zero step, or a step type other than Minutes, Hours or Days, leaves nextdate
+            ' unchanged. Conversion errors, such as a null startdate, are swallowed and the row
+            ' stays as it was.
+            If sp = 0 Or (tp <> "Minutes" And tp <> "Hours" And tp <> "Days") Then Exit Sub
 
 
 
@@ -276,12 +277,13 @@ Public Class FMain
         Dim DT As DataTable = GridControl1.DataSource
         For Each rw As DataRow In DT.Rows
             If rw.RowState <> DataRowState.Deleted And rw.RowState <> DataRowState.Detached Then
-                If rw("status") = "Play" Then
+                ' A Play row without a nextdate is skipped, as in AggiornaTempi.
+                If rw("status") = "Play" AndAlso Not IsDBNull(rw("nextdate")) Then
                     Dim t As Date = rw("nextdate")
                     ' A script fires when nextdate lies within 5 seconds either side of Now, a
                     ' 10-second window wider than the scan period. A nextdate more than 5 seconds
-                    ' in the past is not run here; only AggiornaTempi, called from the
-                    ' constructor, rolls it forward.
+                    ' in the past, missed while the timer was paused or a script ran long, is not
+                    ' run but rolled forward and saved.
                     Dim frt As Date = Now.AddSeconds(-5)
                     Dim tot As Date = frt.AddSeconds(10)
 
@@ -298,6 +300,9 @@ Public Class FMain
                         Catch ex As Exception
 
                         End Try
+                    ElseIf t < frt Then
+                        RicalcolaRigaTempoRiga(rw)
+                        SalvaRiga(rw)
                     End If
 
                 End If
@@ -386,6 +391,7 @@ Public Class FMain
     Private Sub BarButtonItem3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BarButtonItem3.ItemClick
         Dim NS As FAccount = New FAccount
         NS.ShowDialog()
+        NS.Dispose()
     End Sub
 
     Private Sub BarButtonItem4_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BarButtonItem4.ItemClick
@@ -439,6 +445,7 @@ Public Class FMain
     Private Sub BarButtonItem6_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BarButtonItem6.ItemClick
         Dim NS As FOption = New FOption
         NS.ShowDialog()
+        NS.Dispose()
     End Sub
 
     Private Sub SimpleButton4_Click(sender As Object, e As EventArgs) Handles SimpleButton4.Click
@@ -462,6 +469,7 @@ Public Class FMain
             End Try
 
         End If
+        sf.Dispose()
     End Sub
 
     Private Sub BarButtonItem7_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BarButtonItem7.ItemClick

@@ -379,8 +379,8 @@ Module MMain
                 Fragments = XMLD.DocumentElement.GetElementsByTagName("fragment")
 
                 For Each Frammeto As Xml.XmlNode In Fragments
-                    Categoria = Frammeto.Attributes("category").Value
-                    Descrizione = Frammeto.Attributes("description").Value
+                    Categoria = Frammeto.Attributes("category")?.Value
+                    Descrizione = Frammeto.Attributes("description")?.Value
                     Corpo = Frammeto.InnerText
                     If Categoria <> "" Then
                         Elemento = New DatFrammento
@@ -416,7 +416,7 @@ Module MMain
             Dim CMD As OleDb.OleDbCommand
             CMD = CN.CreateCommand
             CMD.CommandText = StringaSQL
-            Dim R As Integer = CMD.ExecuteReader.RecordsAffected
+            Dim R As Integer = CMD.ExecuteNonQuery
 
         Catch ex As Exception
             MessaggioErrore = ex.Message
@@ -551,7 +551,7 @@ Module MMain
                     Dim CMD As OleDb.OleDbCommand
                     CMD = CN.CreateCommand
                     CMD.CommandText = "INSERT INTO " & NomeTabella & "(gguid,utc,tidc) VALUES ('" & NUOVOGUID & "','" & CONVAP(Username) & "'," & NTID() & ")"
-                    Dim R As Integer = CMD.ExecuteReader.RecordsAffected
+                    Dim R As Integer = CMD.ExecuteNonQuery
                 Catch ex As Exception
                     CodiceErrore = "E152"
                     MessaggioErrore = ex.Message
@@ -610,7 +610,7 @@ Module MMain
                     Dim CMD As OleDb.OleDbCommand
                     CMD = CN.CreateCommand
                     CMD.CommandText = SQLS
-                    Dim R As Integer = CMD.ExecuteReader.RecordsAffected
+                    Dim R As Integer = CMD.ExecuteNonQuery
                 Catch ex As Exception
                     CodiceErrore = "E152"
                     MessaggioErrore = ex.Message
@@ -819,7 +819,7 @@ Module MMain
             Dim cmd As OleDb.OleDbCommand
             cmd = CN.CreateCommand
             cmd.CommandText = SQLS
-            Dim RecordsAffected As Integer = cmd.ExecuteReader.RecordsAffected
+            Dim RecordsAffected As Integer = cmd.ExecuteNonQuery
         Catch ex As Exception
 
         End Try
@@ -912,13 +912,13 @@ Module MMain
             Dim HTTPReq As Net.HttpWebResponse = CreaConnessioneHTTP("https://app.updates.example/_updates/?ext=zip").GetResponse()
             Dim Reader As New IO.StreamReader(HTTPReq.GetResponseStream)
             Dim JList As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Reader.ReadToEnd)
-            If JList.Count = 0 Then Exit Sub
             HTTPReq.Close()
             Reader.Close()
             HTTPReq.Dispose()
             Reader.Dispose()
             HTTPReq = Nothing
             Reader = Nothing
+            If JList.Count = 0 Then Exit Sub
 
             Dim FilePresente As String = ""
             Dim maxvalue As Double = 0

@@ -134,6 +134,42 @@ Public Class FMainTests
     End Sub
 
     <Fact>
+    Public Sub TimerSkipsAPlayRowWithoutNextDateAndRollsAMissedOneForward()
+        Dim Prossima As Date = Now.AddSeconds(2)
+        Prossima = Prossima.AddTicks(-(Prossima.Ticks Mod TimeSpan.TicksPerSecond))
+        Dim Persa As Date = Prossima.AddSeconds(-40)
+        Dim D As String = Format(Prossima, "yyyy-MM-dd HH:mm:ss"), P As String = Format(Persa, "yyyy-MM-dd HH:mm:ss")
+        ' The missed row started one step before its nextdate: rolled forward, it keeps that start.
+        ConRighe("('g1',1,'senza data','output.print(''senza data'')','Play','" & D & "','Minutes',5,NULL)",
+                 "('g2',2,'persa','output.print(''persa'')','Play','" & Format(Persa.AddMinutes(-5), "yyyy-MM-dd HH:mm:ss") & "','Minutes',5,'" & P & "')",
+                 "('g3',3,'dovuta','output.print(''dovuta'')','Play','" & D & "','Minutes',5,'" & D & "')")
+        ' Read from the database: a scan that throws leaves the UI thread in the error dialog.
+        For I As Integer = 1 To 20
+            Threading.Thread.Sleep(500)
+            If CDate(Riga("g3")("nextdate")) <> Prossima Then Exit For
+        Next
+        Assert.Equal(Prossima.AddMinutes(5), CDate(Riga("g3")("nextdate")))
+        Assert.Equal(Persa.AddMinutes(-5), CDate(Riga("g2")("startdate")))
+        Assert.Equal(Persa.AddMinutes(5), CDate(Riga("g2")("nextdate")))
+        Assert.True(IsDBNull(Riga("g1")("nextdate")))
+        Dim Testo As String = ""
+        OnUI(Sub() Testo = FM.MemoEdit1.Text)
+        Assert.Contains("Launch Script - dovuta", Testo)
+        Assert.DoesNotContain("Launch Script - persa", Testo)
+        Assert.DoesNotContain("Launch Script - senza data", Testo)
+    End Sub
+
+    <Fact>
+    Public Sub RecalculationLeavesAStepTypeOtherThanMinutesHoursOrDaysAlone()
+        Dim D As String = Format(Now.AddHours(-1), "yyyy-MM-dd HH:mm:ss")
+        ConRighe("('g1',1,'uno','x=1','Pause','" & D & "','',5,'" & D & "')")
+        Dim R As DataRow = Riga("g1")
+        Dim Calcolo As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() FM.RicalcolaRigaTempoRiga(R))
+        Assert.True(Calcolo.Wait(5000), "the recalculation does not end")
+        Assert.Equal(CDate(D), CDate(R("nextdate")))
+    End Sub
+
+    <Fact>
     Public Sub ClosingHidesToTheTrayAndCloseExitsAfterAsking()
         ConRighe()
         Dim Visibile, Chiusa As Boolean

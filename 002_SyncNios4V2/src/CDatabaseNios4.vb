@@ -159,6 +159,8 @@ Public Class CDatabaseNios4
             Dim Tab1 As DataTable = GetSQL(SQLString, DBConnection)
             If IsNothing(Tab1) Then Return False
             If Tab1.Columns.Contains("gguid") = False Then Return True
+            ' The adapter leaves the table unnamed: the name is the one after FROM in the query.
+            If Tab1.TableName = "" Then Tab1.TableName = Regex.Match(SQLString, "\bFROM\s+\[?(\w+)", RegexOptions.IgnoreCase).Groups(1).Value
             If Tab1.TableName = "" Then Return True
             For Each Row1 As DataRow In Tab1.Rows
                 If Delete(Row1("gguid"), Tab1.TableName, DBConnection) = False Then Return False
@@ -357,7 +359,7 @@ Public Class CDatabaseNios4
     End Property
     Private Sub TipoDB()
         DBType = DatabaseType.NothingType
-        If _CN.Provider = "Microsoft.Jet.OLEDB.4.0" Then DBType = DatabaseType.Access
+        If _CN.Provider = "Microsoft.Jet.OLEDB.4.0" Or _CN.Provider.StartsWith("Microsoft.ACE.OLEDB") Then DBType = DatabaseType.Access
         If _CN.Provider = "" Then DBType = DatabaseType.SQLServer
     End Sub
 
@@ -657,6 +659,7 @@ Public Class CDatabaseNios4
             Comando.CommandText = SQL
             Dim RR = Comando.ExecuteReader()
             Dim RecordsAfact As Integer = RR.RecordsAffected
+            RR.Close()
             Comando.Dispose()
         Catch ex As Exception
 
@@ -673,6 +676,7 @@ Public Class CDatabaseNios4
             Comando.CommandText = SQLString
             Dim RR = Comando.ExecuteReader()
             Dim RecordsAfact As Integer = RR.RecordsAffected
+            RR.Close()
             Comando.Dispose()
             If SkipSync = False Then SaveSQLInSync(SQLString)
             Return True
@@ -824,7 +828,7 @@ Public Class CDatabaseNios4
                         Dim SAVE As New MemoryStream()
                         Dim Immagine As Image = File
                         Immagine.Save(SAVE, TipoImmagine(Immagine))
-                        [BYTE] = SAVE.GetBuffer()
+                        [BYTE] = SAVE.ToArray()
                     End If
                     Dim paramFoto As OleDbParameter = New OleDbParameter("@f", SqlDbType.Image)
                     paramFoto.Value = [BYTE]
@@ -860,7 +864,7 @@ Public Class CDatabaseNios4
                         Dim SAVE As New MemoryStream()
                         Dim Immagine As Image = File
                         Immagine.Save(SAVE, TipoImmagine(Immagine))
-                        [BYTE] = SAVE.GetBuffer()
+                        [BYTE] = SAVE.ToArray()
                     Else
                         [BYTE] = File
                     End If
@@ -1741,7 +1745,7 @@ Public Class CDatabaseNios4
             If SetSQL("INSERT INTO so_tables (GGUID,lgroup) VALUES ('" & Rgguid & "','')", DBConnection) = False Then Return False
             Dim Add1 As Double = 1
 
-            If LCase(Mid(NomeTab1, 3)) = "so_" Or LCase(Mid(NomeTab1, 3)) = "lo_" Then Add1 = 2 ^ 31 - 1
+            If LCase(Mid(NomeTab1, 1, 3)) = "so_" Or LCase(Mid(NomeTab1, 1, 3)) = "lo_" Then Add1 = 2 ^ 31 - 1
             SQLCreazione = ""
             SQLCreazione = "UPDATE so_tables SET tid=" & UT.NTID & ","
             SQLCreazione &= "eli=0,"

@@ -66,17 +66,17 @@ Partial Public Class CSyncNios4
                 RitornoConfronto = ConfrontoFile.EliminaLocale
                 ' An empty local value leaves GGUIDOld unchanged, but the result is still
                 ' EliminaLocale.
-                If RowFile(NomeCampo) <> "" Then
+                If RowFile(NomeCampo).ToString <> "" Then
                     Dim O1 As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(RowFile(NomeCampo))
                     GGUIDOld = O1.Item("gguidfile").ToString
                 End If
                 Exit For
             End If
-            If ValoreConfronto = RowFile(NomeCampo) Then
+            If ValoreConfronto = RowFile(NomeCampo).ToString Then
                 RitornoConfronto = ConfrontoFile.Nessuna
                 Exit For
             End If
-            If ValoreConfronto <> RowFile(NomeCampo) Then
+            If ValoreConfronto <> RowFile(NomeCampo).ToString Then
                 RitornoConfronto = ConfrontoFile.ScaricaFile
                 Dim O1 As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(ValoreConfronto)
                 GGUIDOld = O1.Item("gguidfile").ToString
@@ -110,11 +110,10 @@ Partial Public Class CSyncNios4
             Dim Url As String = "https://app.datacloud.example/_master/?action=user_login" &
                                    "&token=" & Token
             Dim oWebReq As HttpWebRequest = CreateConnection(Url)
-            Dim oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse)
-            Dim Reader As IO.StreamReader = New IO.StreamReader(oWebResp.GetResponseStream)
-            Dim Risultato = JsonConvert.DeserializeObject(Of JObject)(Reader.ReadToEnd)
-            Reader.Close()
-            oWebResp.Close()
+            Dim Risultato As JObject
+            Using oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse), Reader As New IO.StreamReader(oWebResp.GetResponseStream)
+                Risultato = JsonConvert.DeserializeObject(Of JObject)(Reader.ReadToEnd)
+            End Using
             If CType(Risultato("error"), Boolean) = True Then
                 ErrorN.ErrorMessage = CType(Risultato("error_message"), String)
                 Return Nothing
@@ -140,11 +139,10 @@ Partial Public Class CSyncNios4
                                    "&password=" & Uri.EscapeDataString(Password)
 
             Dim oWebReq As HttpWebRequest = CreateConnection(Url)
-            Dim oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse)
-            Dim Reader As IO.StreamReader = New IO.StreamReader(oWebResp.GetResponseStream)
-            Dim Risultato = JsonConvert.DeserializeObject(Of JObject)(Reader.ReadToEnd)
-            Reader.Close()
-            oWebResp.Close()
+            Dim Risultato As JObject
+            Using oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse), Reader As New IO.StreamReader(oWebResp.GetResponseStream)
+                Risultato = JsonConvert.DeserializeObject(Of JObject)(Reader.ReadToEnd)
+            End Using
             If CType(Risultato("error"), Boolean) = True Then
                 ErrorN.ErrorMessage = CType(Risultato("error_message").ToString, String)
                 Return Nothing
@@ -350,13 +348,12 @@ Partial Public Class CSyncNios4
 
             dataStream.Close()
 
-            Dim oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse)
             ' The response is decoded with Encoding.Default, the system code page, while the
             ' request body is sent as UTF-8.
-            Dim Reader As IO.StreamReader = New IO.StreamReader(oWebResp.GetResponseStream, System.Text.Encoding.Default)
-            Dim Risultato = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Reader.ReadToEnd)
-            Reader.Close()
-            oWebResp.Close()
+            Dim Risultato As Dictionary(Of String, Object)
+            Using oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse), Reader As New IO.StreamReader(oWebResp.GetResponseStream, System.Text.Encoding.Default)
+                Risultato = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Reader.ReadToEnd)
+            End Using
 
             ' A "KO" result copies the server's code and message into ErrorN, replacing any
             ' earlier values.
@@ -413,11 +410,10 @@ Partial Public Class CSyncNios4
 
             dataStream.Close()
 
-            Dim oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse)
-            Dim Reader As IO.StreamReader = New IO.StreamReader(oWebResp.GetResponseStream, System.Text.Encoding.Default)
-            Dim Risultato = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Reader.ReadToEnd)
-            Reader.Close()
-            oWebResp.Close()
+            Dim Risultato As Dictionary(Of String, Object)
+            Using oWebResp As HttpWebResponse = CType(oWebReq.GetResponse(), HttpWebResponse), Reader As New IO.StreamReader(oWebResp.GetResponseStream, System.Text.Encoding.Default)
+                Risultato = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Reader.ReadToEnd)
+            End Using
 
             If Risultato("result") = "KO" Then
                 ErrorN.ErrorCode = Risultato("code")

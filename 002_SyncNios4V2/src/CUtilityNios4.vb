@@ -688,7 +688,7 @@ Public Class CUtilityNios4
         RimpiazzaCaratteri.Add("<", "")
         RimpiazzaCaratteri.Add("=", "")
         RimpiazzaCaratteri.Add(">", "")
-        RimpiazzaCaratteri.Add("? ", "")
+        RimpiazzaCaratteri.Add("?", "")
         RimpiazzaCaratteri.Add("@", "")
 
         RimpiazzaCaratteri.Add("[", "")

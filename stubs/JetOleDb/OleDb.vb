@@ -153,6 +153,10 @@ Public Module OleDb
                 Return _RecordsAffected
             End Get
         End Property
+
+        ' The statement has already run to its end in ExecuteReader: nothing is left open.
+        Public Sub Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand

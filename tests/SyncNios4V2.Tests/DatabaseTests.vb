@@ -108,6 +108,30 @@ Public Class DatabaseTests
         Assert.Equal(1, Pulizia.Rows.Count)
         Assert.Equal("clienti", Pulizia.Rows(0)("tablename"))
         Assert.Equal(GG, Pulizia.Rows(0)("gguidrif"))
+
+        ' the rows that a query selects are deleted from the table after its FROM
+        Assert.True(DB.Delete("SELECT * FROM clienti WHERE gguid='" & Resta & "'"), DB.ErrorN.ErrorMessage)
+        Assert.Null(DB.GetRowN4("clienti", Resta))
+        Assert.Equal(Resta, DB.GetSQL("SELECT gguidrif FROM lo_cleanbox WHERE tablename='clienti' AND gguidrif<>'" & GG & "'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CreateTable_PrefissoDiSistema_DaFlagDiSistema()
+        Assert.True(DB.CreateTable("so_prova", True), DB.ErrorN.ErrorMessage)
+        Assert.True(DB.CreateTable("lo_prova", True), DB.ErrorN.ErrorMessage)
+        Dim Flag As DataTable = DB.GetSQL("SELECT tablename, eliminable, syncyes FROM so_tables WHERE tablename IN ('so_prova','lo_prova','clienti') ORDER BY tablename")
+        Assert.Equal({"clienti|1|1", "lo_prova|2147483647|2147483647", "so_prova|2147483647|2147483647"},
+                     Flag.Rows.Cast(Of DataRow).Select(Function(R) R("tablename") & "|" & CDbl(R("eliminable")) & "|" & CDbl(R("syncyes"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub NewRowN4_Save_ConProviderACE_SalvaLeDate()
+        Dim ACE As New OleDb.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Percorso)
+        ACE.Open()
+        DB.DBConnection = ACE
+        Dim GG As String = NuovaRiga("ace")
+        Assert.Equal(New Date(1990, 5, 17, 8, 30, 0), DB.GetRowN4("clienti", GG)("nato"))
+        ACE.Close()
     End Sub
 
     <Fact>

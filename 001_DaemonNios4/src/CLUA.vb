@@ -70,9 +70,9 @@ Partial Public Class CLUA
         Public Function setparam(key As String, value As MoonSharp.Interpreter.DynValue) As Boolean
             errormessage = ""
             Try
-                Dim R As Integer = ComandoParam("DELETE FROM params WHERE keyparam=?", key).ExecuteNonQuery
+                ComandoParam("DELETE FROM params WHERE keyparam=?", key).ExecuteNonQuery()
                 If Not value.IsNil Then
-                    R = ComandoParam("INSERT INTO params(keyparam,valueparam) VALUES (?,?)", key, value.ToPrintString).ExecuteNonQuery
+                    ComandoParam("INSERT INTO params(keyparam,valueparam) VALUES (?,?)", key, value.ToPrintString).ExecuteNonQuery()
                 End If
             Catch ex As Exception
                 Return Errore("E101", ex.Message)
@@ -187,7 +187,7 @@ Partial Public Class CLUA
             Try
                 Dim CMD As OleDb.OleDbCommand = CN.CreateCommand
                 CMD.CommandText = sql
-                Dim R As Integer = CMD.ExecuteNonQuery
+                CMD.ExecuteNonQuery()
             Catch ex As Exception
                 Return Errore("E204", ex.Message)
             End Try
@@ -216,7 +216,7 @@ Partial Public Class CLUA
                 Dim GG As String = rigadati.Riga("gguid").ToString
                 Dim CMD As New OleDb.OleDbCommand("DELETE FROM " & rigadati.tablename & " WHERE gguid=?", CN)
                 CMD.Parameters.AddWithValue("?", GG)
-                Dim R As Integer = CMD.ExecuteNonQuery
+                CMD.ExecuteNonQuery()
                 If cloud Then SalvainSyncBOX(CN, rigadati.tablename, GG, 1)
             Catch ex As Exception
                 Return Errore("E206", ex.Message)
@@ -244,7 +244,7 @@ Partial Public Class CLUA
                 End If
                 Dim CMD As OleDb.OleDbCommand = CN.CreateCommand
                 CMD.CommandText = sql
-                Dim N As Integer = CMD.ExecuteNonQuery
+                CMD.ExecuteNonQuery()
                 For Each GG As String In Eliminate
                     SalvainSyncBOX(CN, Tabella, GG, 1)
                 Next

@@ -358,10 +358,10 @@ Module MMain
 
             Dim Elemento As DatFrammento
 
-            For Each Frammeto As Xml.XmlNode In Fragments
-                Categoria = Frammeto.Attributes("category").Value
-                Descrizione = Frammeto.Attributes("description").Value
-                Corpo = Frammeto.InnerText
+            For Each Frammento As Xml.XmlNode In Fragments
+                Categoria = Frammento.Attributes("category").Value
+                Descrizione = Frammento.Attributes("description").Value
+                Corpo = Frammento.InnerText
                 If Categoria <> "" Then
                     Elemento = New DatFrammento
                     Elemento.Categoria = Categoria
@@ -378,10 +378,10 @@ Module MMain
                 XMLD.Load(PercorsoProgramma & "data\fragments_lua.xml")
                 Fragments = XMLD.DocumentElement.GetElementsByTagName("fragment")
 
-                For Each Frammeto As Xml.XmlNode In Fragments
-                    Categoria = Frammeto.Attributes("category")?.Value
-                    Descrizione = Frammeto.Attributes("description")?.Value
-                    Corpo = Frammeto.InnerText
+                For Each Frammento As Xml.XmlNode In Fragments
+                    Categoria = Frammento.Attributes("category")?.Value
+                    Descrizione = Frammento.Attributes("description")?.Value
+                    Corpo = Frammento.InnerText
                     If Categoria <> "" Then
                         Elemento = New DatFrammento
                         Elemento.Categoria = Categoria
@@ -416,7 +416,7 @@ Module MMain
             Dim CMD As OleDb.OleDbCommand
             CMD = CN.CreateCommand
             CMD.CommandText = StringaSQL
-            Dim R As Integer = CMD.ExecuteNonQuery
+            CMD.ExecuteNonQuery()
 
         Catch ex As Exception
             MessaggioErrore = ex.Message
@@ -469,12 +469,10 @@ Module MMain
         If Chiave <> "" Then KeyS = Chiave Else KeyS = SKEY
         desEncryptor.Key = System.Text.Encoding.UTF8.GetBytes(KeyS)
         desEncryptor.Mode = System.Security.Cryptography.CipherMode.ECB
-        Dim IS2 As String = ""
         Try
             Dim encryptor As System.Security.Cryptography.ICryptoTransform = desEncryptor.CreateDecryptor()
             Dim byteInput() As Byte = Convert.FromBase64String(sOut)
-            IS2 = System.Text.Encoding.UTF8.GetString(encryptor.TransformFinalBlock(byteInput, 0, byteInput.Length))
-            Return IS2
+            Return System.Text.Encoding.UTF8.GetString(encryptor.TransformFinalBlock(byteInput, 0, byteInput.Length))
         Catch ex As Exception
             Return ""
         End Try
@@ -551,7 +549,7 @@ Module MMain
                     Dim CMD As OleDb.OleDbCommand
                     CMD = CN.CreateCommand
                     CMD.CommandText = "INSERT INTO " & NomeTabella & "(gguid,utc,tidc) VALUES ('" & NUOVOGUID & "','" & CONVAP(Username) & "'," & NTID() & ")"
-                    Dim R As Integer = CMD.ExecuteNonQuery
+                    CMD.ExecuteNonQuery()
                 Catch ex As Exception
                     CodiceErrore = "E152"
                     MessaggioErrore = ex.Message
@@ -610,7 +608,7 @@ Module MMain
                     Dim CMD As OleDb.OleDbCommand
                     CMD = CN.CreateCommand
                     CMD.CommandText = SQLS
-                    Dim R As Integer = CMD.ExecuteNonQuery
+                    CMD.ExecuteNonQuery()
                 Catch ex As Exception
                     CodiceErrore = "E152"
                     MessaggioErrore = ex.Message
@@ -819,7 +817,7 @@ Module MMain
             Dim cmd As OleDb.OleDbCommand
             cmd = CN.CreateCommand
             cmd.CommandText = SQLS
-            Dim RecordsAffected As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery()
         Catch ex As Exception
 
         End Try
@@ -835,8 +833,7 @@ Module MMain
         Dim NN As String = Mid(STR, 11, 2)
         Dim SS As String = Mid(STR, 13, 2)
         Try
-            Dim ritorno As New Date(AAAA, MM, GG, HH, NN, SS)
-            Return ritorno
+            Return New Date(AAAA, MM, GG, HH, NN, SS)
         Catch ex As Exception
             Return ORA()
         End Try
@@ -933,7 +930,6 @@ Module MMain
                 End If
             Next
             If FilePresente <> "" And maxvalue > VersioneAttuale Then
-                SmontaPercorso(FilePresente)
                 Dim PercorsoZip As String = PercorsoTempUpdate & FilePresente
                 If IO.Path.GetFileName(FilePresente) <> FilePresente OrElse Not PercorsoInCartella(PercorsoTempUpdate, PercorsoZip) Then Exit Sub
                 Dim WC As New Net.WebClient

@@ -10,7 +10,7 @@ Imports DevExpress.XtraGrid.Views.Base
 Public Class FMain
     Public PrimoAvvio As Boolean = True
     Public ChiudiProgramma As Boolean = False
-    Public contaminuti As Integer = 5
+    Public ContaSecondi As Integer = 5
     Private BottoniMenuPop As New List(Of BarItem)
 
     Public Sub New()
@@ -208,12 +208,12 @@ Public Class FMain
 
 
             Dim nuovadata As Date = dt
-            Dim dardare As Boolean = True
+            Dim Continua As Boolean = True
 
             ' Steps forward from startdate until the result is strictly later than Now. For
             ' example, startdate 10:00, step 15 Minutes and Now 10:40 give 10:15, 10:30 and then
             ' 10:45.
-            While dardare = True
+            While Continua = True
                 If tp = "Minutes" Then
                     ' Minute steps have a floor of 5, and the raised value is written back to
                     ' step. Hours and Days keep the value as given.
@@ -226,7 +226,7 @@ Public Class FMain
                 If tp = "Days" Then
                     nuovadata = nuovadata.AddDays(sp)
                 End If
-                If nuovadata > Now Then dardare = False
+                If nuovadata > Now Then Continua = False
             End While
 
             Riga("nextdate") = nuovadata
@@ -259,15 +259,15 @@ Public Class FMain
 
     ''' <summary>
     ''' The scan runs only every sixth tick (about every 6 seconds at the 1000 ms interval). Because
-    ''' contaminuti starts at 5, the first tick scans at once.
+    ''' ContaSecondi starts at 5, the first tick scans at once.
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         BarStaticItem1.Caption = Now
-        If contaminuti < 5 Then
-            contaminuti +=1
+        If ContaSecondi < 5 Then
+            ContaSecondi +=1
             Exit Sub
         Else
-            contaminuti=0
+            ContaSecondi=0
         End If
 
         ' Commits any pending grid edit into the DataRow before the rows are read.
@@ -284,10 +284,10 @@ Public Class FMain
                     ' 10-second window wider than the scan period. A nextdate more than 5 seconds
                     ' in the past, missed while the timer was paused or a script ran long, is not
                     ' run but rolled forward and saved.
-                    Dim frt As Date = Now.AddSeconds(-5)
-                    Dim tot As Date = frt.AddSeconds(10)
+                    Dim InizioFinestra As Date = Now.AddSeconds(-5)
+                    Dim FineFinestra As Date = InizioFinestra.AddSeconds(10)
 
-                    If t >= frt And t <= tot Then
+                    If t >= InizioFinestra And t <= FineFinestra Then
                         Try
                             LanciaScript(rw("name_script"), rw("body_script"))
                             ' The finished slot becomes the new start, and recalculation pushes
@@ -300,7 +300,7 @@ Public Class FMain
                         Catch ex As Exception
 
                         End Try
-                    ElseIf t < frt Then
+                    ElseIf t < InizioFinestra Then
                         RicalcolaRigaTempoRiga(rw)
                         SalvaRiga(rw)
                     End If

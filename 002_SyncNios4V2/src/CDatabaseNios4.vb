@@ -102,7 +102,6 @@ Public Class CDatabaseNios4
                 If DB.SettaConnessione(DBConnection) = False Then Return False
                 If Tablename = "" Then Return False
 
-                Dim CurrentTable As DataTable = Riga.Table
                 If DB.SaveDataRow(Tablename, Riga, Nothing) = False Then Return False
 
                 Return True
@@ -214,7 +213,6 @@ Public Class CDatabaseNios4
         Try
             If SettaConnessione(DBConnection) = False Then Return Nothing
 
-            Dim Rgguid As String = Guid.NewGuid.ToString()
             Dim Tabella As DataTable = GetSQL("SELECT * FROM " & TableName & " WHERE gguid='" & Replace(GGUID, "'", "''") & "'")
             If IsNothing(Tabella) Then Return Nothing
             If Tabella.Rows.Count = 0 Then Return Nothing
@@ -240,7 +238,6 @@ Public Class CDatabaseNios4
 
             If SettaConnessione(DBConnection) = False Then Return Nothing
 
-            Dim Rgguid As String = Guid.NewGuid.ToString()
             Dim Tabella As DataTable = GetSQL("SELECT * FROM " & TableName & " WHERE gguid='X'")
             If IsNothing(Tabella) Then Return Nothing
 
@@ -657,9 +654,7 @@ Public Class CDatabaseNios4
             & "('" & Replace(Tablename, "'", "''") & "','" & Replace(GGUID, "'", "''") & "'," & Type.ToString() & ")"
             Dim Comando As OleDbCommand = _CN.CreateCommand()
             Comando.CommandText = SQL
-            Dim RR = Comando.ExecuteReader()
-            Dim RecordsAfact As Integer = RR.RecordsAffected
-            RR.Close()
+            Comando.ExecuteNonQuery()
             Comando.Dispose()
         Catch ex As Exception
 
@@ -674,9 +669,7 @@ Public Class CDatabaseNios4
 
             Dim Comando As OleDbCommand = _CN.CreateCommand()
             Comando.CommandText = SQLString
-            Dim RR = Comando.ExecuteReader()
-            Dim RecordsAfact As Integer = RR.RecordsAffected
-            RR.Close()
+            Comando.ExecuteNonQuery()
             Comando.Dispose()
             If SkipSync = False Then SaveSQLInSync(SQLString)
             Return True
@@ -1164,10 +1157,9 @@ Public Class CDatabaseNios4
             Dim LN1 As New List(Of String)
             Dim dtSchema As DataTable
             dtSchema = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
-            Dim Tab2 As DataTable = dtSchema
-            For C = 0 To Tab2.Rows.Count - 1
-                If Mid(Tab2.Rows(C)("TABLE_NAME").ToString, 1, 1) <> "~" Then
-                    LN1.Add(LCase(Tab2.Rows(C)("TABLE_NAME").ToString))
+            For C = 0 To dtSchema.Rows.Count - 1
+                If Mid(dtSchema.Rows(C)("TABLE_NAME").ToString, 1, 1) <> "~" Then
+                    LN1.Add(LCase(dtSchema.Rows(C)("TABLE_NAME").ToString))
                 End If
             Next
             Dim Tab1 As DataTable = GetSQL("SELECT tablename,tid FROM so_tables ORDER BY tablename")
@@ -1195,10 +1187,9 @@ Public Class CDatabaseNios4
 
             Dim dtSchema As DataTable
             dtSchema = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, Tablename, Nothing})
-            Dim Tab2 As DataTable = dtSchema
 
-            For C = 0 To Tab2.Rows.Count - 1
-                LN1.Add(LCase((Tablename & "|" & Tab2.Rows(C)("COLUMN_NAME").ToString)))
+            For C = 0 To dtSchema.Rows.Count - 1
+                LN1.Add(LCase(Tablename & "|" & dtSchema.Rows(C)("COLUMN_NAME").ToString))
             Next
 
             Dim Tab1 As DataTable = GetSQL("SELECT tablename,tid,fieldname FROM so_fields WHERE tablename='" & Replace(Tablename, "'", "''") & "'")
@@ -1254,8 +1245,8 @@ Public Class CDatabaseNios4
         Try
 
             If SettaConnessione(DBConnection) = False Then Return Nothing
-            Dim TabelLO As DataTable = GetSQL("SELECT gguid,tid FROM " & Tablename, DBConnection)
-            For Each Rw1 As DataRow In TabelLO.Rows
+            Dim Tabella As DataTable = GetSQL("SELECT gguid,tid FROM " & Tablename, DBConnection)
+            For Each Rw1 As DataRow In Tabella.Rows
                 If Rw1.RowState = DataRowState.Deleted Then Continue For
                 GG1.Add(Rw1("gguid"), Rw1("tid"))
             Next
@@ -1280,7 +1271,7 @@ Public Class CDatabaseNios4
             Dim Tab1 As DataTable = GetSQL("SELECT fieldname,fieldtype FROM so_fields WHERE tablename='" & Replace(Tablename, "'", "''") & "' AND eli=0 ORDER BY fieldname", DBConnection)
             For Each R1 As DataRow In Tab1.Rows
                 If R1.RowState = DataRowState.Deleted Then Continue For
-                Dim Col1 As String = LCase((R1("fieldname")))
+                Dim Col1 As String = LCase(R1("fieldname"))
                 If LN1.Contains(Col1) And GG1.ContainsKey(Col1) = False _
                 Then GG1.Add(Col1, R1("fieldtype"))
             Next
@@ -1297,9 +1288,8 @@ Public Class CDatabaseNios4
         If SettaConnessione(DBConnection) = False Then Return Nothing
         Dim LN1 As New List(Of String)
         Dim dtSchema As DataTable = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, TableName, Nothing})
-        Dim Tab2 As DataTable = dtSchema
-        For C = 0 To Tab2.Rows.Count - 1
-            LN1.Add(Tab2.Rows(C)("COLUMN_NAME").ToString)
+        For C = 0 To dtSchema.Rows.Count - 1
+            LN1.Add(dtSchema.Rows(C)("COLUMN_NAME").ToString)
         Next
         Return LN1
 
@@ -1326,9 +1316,9 @@ Public Class CDatabaseNios4
 
             If SettaConnessione(DBConnection) = False Then Return False
             Dim Table As String = LCase(Tablename)
-            Dim Fiel As String = LCase(Fieldname)
+            Dim Field As String = LCase(Fieldname)
 
-            If Table = "" Or Fiel = "" Then Return True
+            If Table = "" Or Field = "" Then Return True
 
             Dim SQLCreate As String = ""
 
@@ -1341,17 +1331,17 @@ Public Class CDatabaseNios4
                     FieldType.Counter, FieldType.SubTable, FieldType.DocumentState, FieldType.Tree, FieldType.GeographicLocation,
                     FieldType.Link, FieldType.Phone, FieldType.StateList, FieldType.File, FieldType.Distributor,
                     FieldType.Sign, FieldType.CheckList, FieldType.UsersList
-                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Fiel & "] MEMO NOT NULL DEFAULT ''"
-                    ValoreVuoto = "UPDATE " & Table & " SET [" & Fiel & "]=''"
+                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Field & "] MEMO NOT NULL DEFAULT ''"
+                    ValoreVuoto = "UPDATE " & Table & " SET [" & Field & "]=''"
                 Case FieldType.Percentage, FieldType.Currency, FieldType.NumberDecimal, FieldType.NumberIntegerBIG
-                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Fiel & "] DOUBLE NOT NULL DEFAULT 0"
-                    ValoreVuoto = "UPDATE " & Table & " SET [" & Fiel & "]=0"
+                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Field & "] DOUBLE NOT NULL DEFAULT 0"
+                    ValoreVuoto = "UPDATE " & Table & " SET [" & Field & "]=0"
                 Case FieldType.DateField
-                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Fiel & "] DATETIME"
+                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Field & "] DATETIME"
                     ValoreVuoto = ""
                 Case FieldType.Check, FieldType.Color, FieldType.NumberInteger
-                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Fiel & "] INTEGER NOT NULL DEFAULT 0"
-                    ValoreVuoto = "UPDATE " & Table & " SET [" & Fiel & "]=0"
+                    SQLCreate = "ALTER TABLE " & Table & " ADD [" & Field & "] INTEGER NOT NULL DEFAULT 0"
+                    ValoreVuoto = "UPDATE " & Table & " SET [" & Field & "]=0"
 
                 Case Else
                     ErrorN.ErrorMessage = "Tipo campo " & FieldType.ToString & " non gestito (CreaCampoInTabella)"
@@ -1363,27 +1353,27 @@ Public Class CDatabaseNios4
             End If
 
             If FieldType = FieldType.Image Or FieldType = FieldType.Sign Then
-                If SetSQL("ALTER TABLE " & Table & " ADD thumb_" & Fiel & " OLEOBJECT", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD thumb_" & Field & " OLEOBJECT", DBConnection) = False Then Return False
             End If
 
             If FieldType = FieldType.File Then
-                If SetSQL("ALTER TABLE " & Table & " ADD file_" & Fiel & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD file_" & Field & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
             End If
 
             If FieldType = FieldType.SubTable Or FieldType = FieldType.Tree Then
-                If SetSQL("ALTER TABLE " & Table & " ADD gguid_" & Fiel & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
-                If SetSQL("UPDATE " & Table & " SET gguid_" & Fiel & "=''", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD gguid_" & Field & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
+                If SetSQL("UPDATE " & Table & " SET gguid_" & Field & "=''", DBConnection) = False Then Return False
             End If
 
             If FieldType = FieldType.DocumentState Or FieldType = FieldType.GeographicLocation Then
-                If SetSQL("ALTER TABLE " & Table & " ADD dat_" & Fiel & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
-                If SetSQL("UPDATE " & Table & " SET dat_" & Fiel & "=''", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD dat_" & Field & " MEMO NOT NULL DEFAULT ''", DBConnection) = False Then Return False
+                If SetSQL("UPDATE " & Table & " SET dat_" & Field & "=''", DBConnection) = False Then Return False
             End If
             If FieldType = FieldType.GeographicLocation Then
-                If SetSQL("ALTER TABLE " & Table & " ADD lat_" & Fiel & " DOUBLE NOT NULL DEFAULT 0", DBConnection) = False Then Return False
-                If SetSQL("UPDATE " & Table & " SET lat_" & Fiel & "=0", DBConnection) = False Then Return False
-                If SetSQL("ALTER TABLE " & Table & " ADD lng_" & Fiel & " DOUBLE NOT NULL DEFAULT 0", DBConnection) = False Then Return False
-                If SetSQL("UPDATE " & Table & " SET lng_" & Fiel & "=0", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD lat_" & Field & " DOUBLE NOT NULL DEFAULT 0", DBConnection) = False Then Return False
+                If SetSQL("UPDATE " & Table & " SET lat_" & Field & "=0", DBConnection) = False Then Return False
+                If SetSQL("ALTER TABLE " & Table & " ADD lng_" & Field & " DOUBLE NOT NULL DEFAULT 0", DBConnection) = False Then Return False
+                If SetSQL("UPDATE " & Table & " SET lng_" & Field & "=0", DBConnection) = False Then Return False
             End If
 
 
@@ -1563,9 +1553,8 @@ Public Class CDatabaseNios4
 
             Dim dtSchema As DataTable
             dtSchema = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, Tablename, Nothing})
-            Dim Tab2 As DataTable = dtSchema
-            For C = 0 To Tab2.Rows.Count - 1
-                If UCase(Tab2.Rows(C)("COLUMN_NAME").ToString) = UCase(Fieldname) Then Return True
+            For C = 0 To dtSchema.Rows.Count - 1
+                If UCase(dtSchema.Rows(C)("COLUMN_NAME").ToString) = UCase(Fieldname) Then Return True
             Next
             Return False
         Catch ex As Exception
@@ -1582,9 +1571,8 @@ Public Class CDatabaseNios4
             Dim dtSchema As DataTable
             dtSchema = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
 
-            Dim Tab2 As DataTable = dtSchema
-            For C = 0 To Tab2.Rows.Count - 1
-                If UCase(Tab2.Rows(C)("TABLE_NAME").ToString) = UCase(Tablename) Then Return True
+            For C = 0 To dtSchema.Rows.Count - 1
+                If UCase(dtSchema.Rows(C)("TABLE_NAME").ToString) = UCase(Tablename) Then Return True
             Next
             Return False
         Catch ex As Exception
@@ -1633,17 +1621,16 @@ Public Class CDatabaseNios4
                     If OBJPARAM.ContainsKey("cond") = False Then OBJPARAM.Add("cond", "")
                     If OBJPARAM.ContainsKey("txt") = False Then OBJPARAM.Add("txt", 1)
                     If OBJPARAM.ContainsKey("subtab") = False Then
-                        Dim SUBTABorj As New Dictionary(Of String, Object)
-                        SUBTABorj.Add("ABBI", New List(Of Dictionary(Of String, String)))
-                        SUBTABorj.Add("ntab", "")
-                        SUBTABorj.Add("cond", "")
+                        Dim SUBTABOBJ As New Dictionary(Of String, Object)
+                        SUBTABOBJ.Add("ABBI", New List(Of Dictionary(Of String, String)))
+                        SUBTABOBJ.Add("ntab", "")
+                        SUBTABOBJ.Add("cond", "")
                         Dim SUBTABLIST = New List(Of Object)
-                        SUBTABLIST.Add(SUBTABorj)
+                        SUBTABLIST.Add(SUBTABOBJ)
                         OBJPARAM.Add("subtab", SUBTABLIST)
                     End If
             End Select
 
-            SQLUP = ""
             SQLUP = "UPDATE so_fields SET tid=" & UT.NTID & ","
 
             SQLUP &= "eli=0,"
@@ -1743,21 +1730,20 @@ Public Class CDatabaseNios4
 
             Dim Rgguid As String = Guid.NewGuid.ToString()
             If SetSQL("INSERT INTO so_tables (GGUID,lgroup) VALUES ('" & Rgguid & "','')", DBConnection) = False Then Return False
-            Dim Add1 As Double = 1
+            Dim Permessi As Double = 1
 
-            If LCase(Mid(NomeTab1, 1, 3)) = "so_" Or LCase(Mid(NomeTab1, 1, 3)) = "lo_" Then Add1 = 2 ^ 31 - 1
-            SQLCreazione = ""
+            If LCase(Mid(NomeTab1, 1, 3)) = "so_" Or LCase(Mid(NomeTab1, 1, 3)) = "lo_" Then Permessi = 2 ^ 31 - 1
             SQLCreazione = "UPDATE so_tables SET tid=" & UT.NTID & ","
             SQLCreazione &= "eli=0,"
             SQLCreazione &= "arc=0,"
             SQLCreazione &= "ind=" & GetNewIND("so_tables", DBConnection) & ","
             SQLCreazione &= "ut='',"
-            SQLCreazione &= "eliminable=" & Add1.ToString() & ","
-            SQLCreazione &= "editable=" & Add1.ToString() & ","
-            SQLCreazione &= "displayable=" & Add1.ToString() & ","
+            SQLCreazione &= "eliminable=" & Permessi.ToString() & ","
+            SQLCreazione &= "editable=" & Permessi.ToString() & ","
+            SQLCreazione &= "displayable=" & Permessi.ToString() & ","
 
-            SQLCreazione &= "syncsel=" & Add1.ToString() & ","
-            SQLCreazione &= "syncyes=" & Add1.ToString() & ","
+            SQLCreazione &= "syncsel=" & Permessi.ToString() & ","
+            SQLCreazione &= "syncyes=" & Permessi.ToString() & ","
             SQLCreazione &= "lgroup='general',"
             SQLCreazione &= "tablename='" & LCase(NomeTab1) & "',"
             Dim objParam As New Dictionary(Of String, Object)
@@ -1793,7 +1779,7 @@ Public Class CDatabaseNios4
     Friend Function ElencoCampiFileImmagini(Optional ByVal DBConnection As OleDbConnection = Nothing) As Dictionary(Of String, FieldType)
         If SettaConnessione(DBConnection) = False Then Return Nothing
         Dim GG1 As New Dictionary(Of String, FieldType)
-        Dim Tab1 As DataTable = GetSQL("SELECT tablename,fieldname,fieldtype FROM so_fields WHERE (fieldtype = 2 or fieldtype =28 or fieldtype =30) and eli=0", DBConnection)
+        Dim Tab1 As DataTable = GetSQL("SELECT tablename,fieldname,fieldtype FROM so_fields WHERE (fieldtype = " & CInt(FieldType.Image) & " or fieldtype =" & CInt(FieldType.File) & " or fieldtype =" & CInt(FieldType.Sign) & ") and eli=0", DBConnection)
         For Each R1 As DataRow In Tab1.Rows
             If R1.RowState = DataRowState.Deleted Then Continue For
             GG1.Add(LCase(R1("tablename") & "|" & R1("fieldname")), R1("fieldtype"))
@@ -1803,7 +1789,7 @@ Public Class CDatabaseNios4
     Friend Function ElencoTabelleFileImmagini(Optional ByVal DBConnection As OleDbConnection = Nothing) As List(Of String)
         If SettaConnessione(DBConnection) = False Then Return Nothing
         Dim GG1 As New List(Of String)
-        Dim Tab1 As DataTable = GetSQL("SELECT tablename FROM so_fields WHERE (fieldtype = 2 or fieldtype =28 or fieldtype =30) and eli=0", DBConnection)
+        Dim Tab1 As DataTable = GetSQL("SELECT tablename FROM so_fields WHERE (fieldtype = " & CInt(FieldType.Image) & " or fieldtype =" & CInt(FieldType.File) & " or fieldtype =" & CInt(FieldType.Sign) & ") and eli=0", DBConnection)
         For Each R1 As DataRow In Tab1.Rows
             If R1.RowState = DataRowState.Deleted Then Continue For
             GG1.Add(LCase(R1("tablename")))

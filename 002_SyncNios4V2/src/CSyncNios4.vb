@@ -144,10 +144,10 @@ Partial Public Class CSyncNios4
                 Risultato = JsonConvert.DeserializeObject(Of JObject)(Reader.ReadToEnd)
             End Using
             If CType(Risultato("error"), Boolean) = True Then
-                ErrorN.ErrorMessage = CType(Risultato("error_message").ToString, String)
+                ErrorN.ErrorMessage = Risultato("error_message").ToString
                 Return Nothing
             End If
-            _token = CType(Risultato!user!token.ToString, String)
+            _token = Risultato!user!token.ToString
             _iduser = CType(Risultato!user!id, Int64)
             Return Risultato
         Catch ex As Exception

@@ -573,14 +573,14 @@ Public Class CUtilityNios4
     ''' Returns True for a leading digit, an embedded space or any key of RimpiazzaCaratteri.
     ''' </summary>
     Public Function ISForbiddenChar(Value As String) As Boolean
-        Dim flag As Boolean = False
+        Dim Forbidden As Boolean = False
         'Se inizia con un numero non va bene
         If IsNumeric(Mid(Value, 1, 1)) Then
             Return True
         End If
         'Se c'è uno spazio all'interno non va bene
         If InStr(Value, " ") > 0 Then
-            flag = True
+            Forbidden = True
         End If
 
         'Se contiene caratteri speciali non va bene
@@ -590,10 +590,10 @@ Public Class CUtilityNios4
         Keys.AddRange(Me.RimpiazzaCaratteri.Keys)
         For Each Key As String In Keys
             If InStr(Value, Key) > 0 Then
-                flag = True
+                Forbidden = True
             End If
         Next
-        Return flag
+        Return Forbidden
     End Function
 
     ''' <summary>

@@ -141,24 +141,6 @@ Public Module OleDb
         End Function
     End Class
 
-    Public Class OleDbDataReader
-        Private ReadOnly _RecordsAffected As Integer
-
-        Friend Sub New(RecordsAffected As Integer)
-            _RecordsAffected = RecordsAffected
-        End Sub
-
-        Public ReadOnly Property RecordsAffected As Integer
-            Get
-                Return _RecordsAffected
-            End Get
-        End Property
-
-        ' The statement has already run to its end in ExecuteReader: nothing is left open.
-        Public Sub Close()
-        End Sub
-    End Class
-
     Public Class OleDbCommand
         Implements IDisposable
 
@@ -179,11 +161,6 @@ Public Module OleDb
             Using C As SqliteCommand = Build()
                 Return C.ExecuteNonQuery()
             End Using
-        End Function
-
-        ' The statement is run to its end at once: the project reads only RecordsAffected.
-        Public Function ExecuteReader() As OleDbDataReader
-            Return New OleDbDataReader(ExecuteNonQuery())
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

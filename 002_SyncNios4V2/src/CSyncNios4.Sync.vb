@@ -29,6 +29,7 @@ Partial Public Class CSyncNios4
             If UT.LogCreation = True Then UT.AddListLog("UPLOAD", 0)
             Dim Inviati As New List(Of String)
             Dim Voci As New List(Of Dictionary(Of String, Object))
+            Dim TipiCampi As New Dictionary(Of String, Dictionary(Of String, CDatabaseNios4.FieldType))
             Dim TabSync As DataTable = DB.GetSQL("SELECT DISTINCT tablename, gguid FROM lo_syncbox")
             If IsNothing(TabSync) Then Return False
             For Each RS As DataRow In TabSync.Rows
@@ -42,7 +43,8 @@ Partial Public Class CSyncNios4
                 If IsNothing(Riga) OrElse Riga.Rows.Count = 0 Then
                     Voci.Add(VoceEliminata(NomeTabella, RS("gguid"), UT.NTID))
                 Else
-                    Dim Voce As Dictionary(Of String, Object) = DB.EstraiRiga(Riga.Rows(0), NomeTabella, Riga, DB.ListTypeFields(NomeTabella))
+                    If TipiCampi.ContainsKey(NomeTabella) = False Then TipiCampi.Add(NomeTabella, DB.ListTypeFields(NomeTabella))
+                    Dim Voce As Dictionary(Of String, Object) = DB.EstraiRiga(Riga.Rows(0), NomeTabella, Riga, TipiCampi(NomeTabella))
                     If IsNothing(Voce) Then Return False
                     Voci.Add(Voce)
                 End If
